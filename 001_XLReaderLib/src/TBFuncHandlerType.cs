@@ -1,0 +1,50 @@
+namespace XLReaderLib
+{
+    /// <summary>
+    /// @brief Kind of custom function a formula handler processed; handlers report it through TypeOfProcessedFunction
+    /// </summary>
+    internal enum TBFuncHandlerType
+    {
+        FB_SIMPERCENTILE,
+        FB_PROBFUNC,
+        FB_SIMCORRELATION,
+        FB_SIMCORRELATION_MATRIX,
+        FB_SIMCOFV,
+        FB_CVARP,
+        FB_CVARX,
+        FB_TVARP,
+        FB_TVARX,
+        FB_VOSESIMMODE,
+        FB_SIM_KURT,
+        FB_SIMMIN,
+        FB_SIMMAX,
+        FB_SIMMSE,
+        FB_SIMMEAN,
+        FB_SIMMDEV,
+        FB_SIM_STDEV,
+        FB_SIM_SKEW,
+        FB_SIM_SEMI_VARIANCE,
+        FB_SIM_SEMI_STDEV,
+        FB_SIM_TABLE,
+        FB_SIM_VARIANCE,
+        FB_SIM_VALUE,
+        FB_SIMMOMENTS,
+        FB_COPULA_MULTINORMAL,
+        FB_COPULA_MULTIT,
+        FB_VOSEPRECISIONPROBABILITY,
+        FB_VOSEPRECISIONPERCENTILE,
+        FB_VOSE_SIM_SENSITIVITYMEAN,
+        FB_VOSE_SIM_SENSITIVITYPERCENTILE,
+        FB_VOSE_SIXSIGMADEFECTPPM,
+        FB_VOSE_SIXSIGMAPROBDEFECTSHIFT,
+        FB_VOSE_SIXSIGMAPROBDEFECTSHIFTLOWER,
+        FB_VOSE_SIXSIGMAPROBDEFECTSHIFTUPPER,
+        FB_VOSE_SIXSIGMADEFECTSHIFTPPMLOWER,
+        FB_VOSE_SIXSIGMADEFECTSHIFTPPMUPPER,
+        FB_VOSE_SIXSIGMASIGMALEVEL,
+        FB_VOSE_SIXSIGMASIGMAYIELD,
+        FB_VOSE_SIXSIGMADEFECTSHIFTPPM,
+        FB_PERCENTILED,
+        FB_PROBABILITYD,
+    }//enum TBFuncHandlerType
+}
