@@ -22,7 +22,7 @@ Public Class ATRISKForm
         Dim Result As Boolean
 
         Dim app As Excel.Application
-        app = Marshal.GetActiveObject("Excel.Application")
+        app = Globals.ExcelApplication
         'Object to access the workbooks
         'collection.
         If app.ActiveWorkbook Is Nothing Then
@@ -44,7 +44,7 @@ Public Class ATRISKForm
         Dim conversion As ConvertionSettings
         Dim data As ExcelData
         Dim app As Excel.Application
-        app = Marshal.GetActiveObject("excel.Application")
+        app = Globals.ExcelApplication
         If Me.RenameConvertedFile.Checked Then
             ' Validation runs only when renaming is checked. A disabled name box is never checked.
             If Not Util.isUsableFileName(Me.NewName.Text) Then
@@ -122,7 +122,7 @@ Public Class ATRISKForm
         Dim myApp As Excel.Application
         Dim workbookname As String = ""
         Me.Activate()
-        myApp = Marshal.GetActiveObject("Excel.Application")
+        myApp = Globals.ExcelApplication
 
         ' The form still opens without a workbook, but NewName stays empty and NwName and ext stay
         ' unset.
@@ -191,7 +191,7 @@ Public Class ATRISKForm
         Me.Activate()
         Try
             Dim app As Excel.Application
-            app = Marshal.GetActiveObject("excel.Application")
+            app = Globals.ExcelApplication
             If AtRiskConv = True Then
                 app.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\AtRISK_model_converter.htm")
             Else

@@ -133,7 +133,7 @@ Partial Public Class AtRiskUtil        ' split into several source files, method
     Public Function notConvertedTimeSeries(ByRef map As StringMap, reason As String) As Boolean
         ' Always returns False, so a caller can return it directly. Both the fixed text and
         ' the reason go through GetLocalization.
-        map.addElement("comment", GetLocalization("Not converted: no ModelRisk counterpart for the transformation of the time series:") & " " & GetLocalization(reason))
+        map.addElement("comment", Launcher.GetLocalization("Not converted: no ModelRisk counterpart for the transformation of the time series:") & " " & Launcher.GetLocalization(reason))
         Return False
     End Function
 
@@ -235,7 +235,7 @@ Partial Public Class AtRiskUtil        ' split into several source files, method
         If shift IsNot Nothing Then MRFormula = "(" & MRFormula & "-" & Bracketed(shift.ToString()) & ")"
 
         Dim dropped = map.findElement("tsDropped")
-        If dropped IsNot Nothing Then appendTimeSeriesComment(map, GetLocalization("Converted. Dropped, no ModelRisk counterpart on a time series:") & " " & dropped.ToString())
+        If dropped IsNot Nothing Then appendTimeSeriesComment(map, Launcher.GetLocalization("Converted. Dropped, no ModelRisk counterpart on a time series:") & " " & dropped.ToString())
     End Sub
 #End Region
 
@@ -323,11 +323,11 @@ Partial Public Class AtRiskUtil        ' split into several source files, method
             ' recognized.
             formula = item.RefersTo.ToString()
         Catch : End Try
-        If formula.IndexOf("#REF!", StringComparison.OrdinalIgnoreCase) >= 0 Then Return GetLocalization("The name refers to #REF!")
+        If formula.IndexOf("#REF!", StringComparison.OrdinalIgnoreCase) >= 0 Then Return Launcher.GetLocalization("The name refers to #REF!")
         ' An external reference starts with [book], a drive path like C:\ or a UNC path \\,
         ' optionally after = and a quote.
-        If System.Text.RegularExpressions.Regex.IsMatch(formula, "^=?'?(\[|[A-Za-z]:\\|\\\\)") Then Return GetLocalization("The name refers to a workbook that is not open")
-        Return GetLocalization("The name is not recognized")
+        If System.Text.RegularExpressions.Regex.IsMatch(formula, "^=?'?(\[|[A-Za-z]:\\|\\\\)") Then Return Launcher.GetLocalization("The name refers to a workbook that is not open")
+        Return Launcher.GetLocalization("The name is not recognized")
     End Function
 
     ' Is s an address or name referring to something, with no regard

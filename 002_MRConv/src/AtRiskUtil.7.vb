@@ -537,7 +537,7 @@ Partial Public Class AtRiskUtil
           Catch ex As Exception
             ' A name whose reference cannot be resolved is reported, and scanning moves on to
             ' the next argument.
-            reportModel.reportListWrongNames.addElement(tstr, NameProblem(name))
+            Launcher.reportModel.reportListWrongNames.addElement(tstr, NameProblem(name))
             Continue For
           End Try
         End If
@@ -647,7 +647,7 @@ Partial Public Class AtRiskUtil
     End If
   End Sub
 
-  Public Sub addArgument(ByRef formula As String, ByRef name As Object, ByRef argument As String)
+  Public Sub addArgument(ByRef formula As String, Optional ByRef name As Object = Nothing, Optional ByRef argument As String = Nothing)
     If name Is Nothing Then
       formula = formula & argument & qw
     Else

@@ -471,7 +471,7 @@ Partial Public Class AtRiskUtil
     ' Is the expression a single function call?
     Public Function IsSingleCall(s As String) As Boolean
         s = s.Trim
-        Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(s, "^(_xll\.)?[A-Za-z_][A-Za-z0-9_.]*\(")
+        Dim m As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(s, "^(_xll\.)?[A-Za-z_][A-Za-z0-9_.]*\(")
         If Not m.Success Then Return False
         ' Check that only one ( increases the paren counter before it returns to zero at the end. (Also checking that we avoid being confused by "s in the string variables.)
         Dim parens As Integer = 0
@@ -501,7 +501,7 @@ Partial Public Class AtRiskUtil
     Public Function IsPlainReference(s As String) As Boolean
         ' A plain number never matches, because both branches need a letter first. "'My
         ' Sheet'!$B$2:C5" and "Sheet1!Total" match, while "A1+1" does not.
-        Return Text.RegularExpressions.Regex.IsMatch(s.Trim, "^(('([^']|'')+'|[A-Za-z0-9_.]+)!)?" _
+        Return System.Text.RegularExpressions.Regex.IsMatch(s.Trim, "^(('([^']|'')+'|[A-Za-z0-9_.]+)!)?" _
                                             & "(" _
                                             & "\$?[A-Za-z]{1,3}\$?[0-9]+" _
                                             & "(:\$?[A-Za-z]{1,3}\$?[0-9]+)?" _

@@ -13,7 +13,7 @@ Public Class BULKForm
 		' GetActiveObject throws if no Excel instance is running. The message and the False result
 		' cover only the case where no workbook is open.
 		Dim xlapp As Microsoft.Office.Interop.Excel.Application =
-		CType(System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application"), Microsoft.Office.Interop.Excel.Application)
+		CType(Globals.ExcelApplication, Microsoft.Office.Interop.Excel.Application)
 		If xlapp.ActiveWorkbook Is Nothing Then
 			MsgBox(Launcher.GetLocalization.Invoke("Open any existing Workbook to use " + productname + " Conversion Tools"))
 			allowed = False
@@ -132,7 +132,7 @@ Public Class BULKForm
         ' Any failure of the help macro, not only a missing file, shows the same message.
         Try
             Dim xlappHelp As Microsoft.Office.Interop.Excel.Application =
-                CType(System.Runtime.InteropServices.Marshal.GetActiveObject("excel.Application"), Microsoft.Office.Interop.Excel.Application)
+                CType(Globals.ExcelApplication, Microsoft.Office.Interop.Excel.Application)
 
             xlappHelp.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\AtRisk_Bulk_Conversion.htm")
 

@@ -10,7 +10,7 @@ Partial Public Class CrystalBallUtil
         ' This check runs before status bar and screen updating are turned off, so the early exit
         ' leaves Excel's display as it was.
         If (Not isCBRunning()) Then
-            MsgBox(GetLocalization("Crystal Ball must be running in order to convert models to " & productname & ". Start Crystal Ball and try again"), vbInformation)
+            MsgBox(Launcher.GetLocalization("Crystal Ball must be running in order to convert models to " & productname & ". Start Crystal Ball and try again"), vbInformation)
             Exit Sub
         End If
 
@@ -52,7 +52,7 @@ Partial Public Class CrystalBallUtil
 
             Dim i As Integer = 0
             Dim newsheet As excel.Worksheet
-            Dim newreportname As String = GetLocalization("Conversion report")
+            Dim newreportname As String = Launcher.GetLocalization("Conversion report")
             If convertionSettings.getloadtoSheet() Then
                 Dim sheetnames As New List(Of String)
                 For Each varSheet As excel.Worksheet In new_wb.Worksheets
@@ -83,11 +83,11 @@ Partial Public Class CrystalBallUtil
                         .Font.Bold = True
                         .HorizontalAlignment = excel.XlHAlign.xlHAlignCenter
                     End With
-                    .Range("A1").Value = GetLocalization("Worksheet name")
-                    .Range("B1").Value = GetLocalization("Cell location")
-                    .Range("C1").Value = GetLocalization("Original")
-                    .Range("D1").Value = GetLocalization(OPT_REPO_SCENARIO_NAME)
-                    .Range("E1").Value = GetLocalization("Conversion comments")
+                    .Range("A1").Value = Launcher.GetLocalization("Worksheet name")
+                    .Range("B1").Value = Launcher.GetLocalization("Cell location")
+                    .Range("C1").Value = Launcher.GetLocalization("Original")
+                    .Range("D1").Value = Launcher.GetLocalization(OPT_REPO_SCENARIO_NAME)
+                    .Range("E1").Value = Launcher.GetLocalization("Conversion comments")
                     .Range("A1").ShrinkToFit = True
                     ' Row 1 holds the headers, so row i shows data entry i-2. With 3 entries, rows
                     ' 2, 3 and 4 show entries 0, 1 and 2.
@@ -126,7 +126,7 @@ Partial Public Class CrystalBallUtil
 
         End If
         xlApp.DisplayStatusBar = True
-        xlApp.StatusBar = GetLocalization("Number of converted cells:") & convcount.ToString()
+        xlApp.StatusBar = Launcher.GetLocalization("Number of converted cells:") & convcount.ToString()
         xlApp.ScreenUpdating = True
 
     End Sub
