@@ -287,7 +287,7 @@ Partial Public Class AtRiskUtil
             Return True
         ElseIf s Like "RiskMeanAbsDev(*".ToUpper Then
             Return True
-        ElseIf s Like "RiskStdeErrOfMean(*".ToUpper Then
+        ElseIf s Like "RiskStdErrOfMean(*".ToUpper Then
             Return True
         ElseIf s Like "RiskTarget(*".ToUpper Then
             Return True

@@ -38,7 +38,11 @@ Partial Public Class AtRiskUtil
 
             If f <> "" Then
 
-                'Convert the AtRisk function.
+                'Convert the AtRisk function. Its links and input name are its own, not those of the
+                ' component before it in the same cell.
+                For Each key As String In {"corrMat", "corrIndex", "corrDepMat", "corrCoeff", "copulaRef", "copulaIndex", "inputname", "inputunits"}
+                    stringmap.ClearElement(key)
+                Next
 
                 hasAtRisk = convertAtRiskPart(f, r, nextPart, stringmap, correlationmap, copulamap, tempMap)
                 isarr = arr
@@ -55,9 +59,11 @@ Partial Public Class AtRiskUtil
     Public Sub eatNonAtRiskPart(ByRef formula As String, ByRef nextPart As String)
 
         Dim i As Integer = 1
-        ' Scans forward one character at a time until the remaining text starts a risk function; i
-        ' is 1-based, as Mid expects.
-        Do While Not hasAtRiskC(Mid(formula, i))
+        Dim inString As Boolean = False
+        ' Scans forward one character at a time until the remaining text starts a risk function
+        ' outside a quoted text; i is 1-based, as Mid expects.
+        Do While inString Or Not hasAtRiskC(Mid(formula, i))
+            If Mid(formula, i, 1) = """" Then inString = Not inString
             i += 1
             ' With no risk function left, i stops at Len+1, so all the text goes to nextPart and
             ' formula becomes empty; "=A1+B1" stops at i=7.

@@ -995,14 +995,14 @@ Partial Public Class AtRiskUtil
 			found = True
 		End If
 
-		If formula Like "RiskCopula(*".ToUpper Then
+		If tmpString Like "RiskCopula(*".ToUpper Then
 			stringmap.addElement("comment", Launcher.GetLocalization.Invoke("See " & prefixname & "CopulaXxx functions in " & productname))
-			found = True
+			found = False
 		End If
 
-		If formula Like "RiskCopula(*".ToUpper Then
+		If tmpString Like "RiskCopula(*".ToUpper Then
 			stringmap.addElement("comment", Launcher.GetLocalization.Invoke("See " & prefixname & "CopulaXxx functions in " & productname))
-			found = True
+			found = False
 		End If
 
 		If formula Like "RiskFit(*".ToUpper Then
@@ -1216,7 +1216,7 @@ Partial Public Class AtRiskUtil
 			stringmap.addElement("type", "dataсorrel")
 			addStringParameter(stringmap, formula, 1, "range1")
 			addStringParameter(stringmap, formula, 2, "range2")
-			addStringParameter(stringmap, formula, 3, "type")
+			addStringParameter(stringmap, formula, 3, "correltype")
 			found = True
 		End If
 		If tmpString Like "RiskResample(*".ToUpper Then

@@ -831,7 +831,7 @@ Partial Public Class AtRiskUtil
                 addArgument(formula, Nothing, stringmap.findElement("value").ToString)
                 addOptionalArgument(formula, Nothing, stringmap.findElement("simnumber"))
             Case "dataсorrel"
-                param1var = stringmap.findElement("type")
+                param1var = stringmap.findElement("correltype")
                 If Not IsNothing(param1var) Then
                     If param1var.ToString = "1" Then
                         initFormula(formula, "CORREL")

@@ -86,7 +86,7 @@ Partial Public Class AtRiskUtil
     ' Drops everything up to and including the first balanced closing parenthesis, so
     ' "RiskNormal(1,2)+5" becomes "+5". Text before the first "(" is dropped as well.
     If formula.ToUpper Like "*Risk*(*".ToUpper Then
-      Do While isComplete = False
+      Do While isComplete = False And formula <> ""
         ' Check for a double qoute
         If Mid(formula, 1, 1) = """" Then
           If inNameFlag Then
@@ -97,11 +97,11 @@ Partial Public Class AtRiskUtil
         End If
 
 
-        If Mid(formula, 1, 1) = "(" Then
+        If Mid(formula, 1, 1) = "(" And Not inNameFlag Then
           inBraceFlag = True
           innerparen = innerparen + 1
         End If
-        If Mid(formula, 1, 1) = ")" Then
+        If Mid(formula, 1, 1) = ")" And Not inNameFlag Then
           innerparen = innerparen - 1
         End If
 
@@ -262,7 +262,7 @@ Partial Public Class AtRiskUtil
   Public Sub addShift(ByRef map As StringMap, ByRef formula As String)
     Dim temp As String
     Dim curr As Int32
-    Dim tcurr As Int32
+    Dim tcurr As String
     Dim numValue As Int32
 
     tcurr = 0
@@ -669,7 +669,6 @@ Partial Public Class AtRiskUtil
     If Not stringmap.findElement("corrMat") Is Nothing Then
       namestr = stringmap.findElement("corrMat").ToString
       Dim tws As Excel.Worksheet = excelData.getCorrelationSheet
-      namestr = namestr.Substring(namestr.IndexOf("!") + 1)
       tempind = correlationmap.getElementIndex(namestr)
       ind = 0
       ' Matrices from correlationmap sit two rows apart on the correlation sheet. The third

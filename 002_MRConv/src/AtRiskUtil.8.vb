@@ -358,8 +358,9 @@ Partial Public Class AtRiskUtil
             destvalue = rg.Value.ToString
 
             ' A single row of exactly two cells with nothing below is treated as a bivariate pair,
-            ' and its last cell holds the coefficient.
-            If count_column = 2 And (IsNothing(rg.Offset(1, 0).Value)) Then
+            ' and its last cell holds the coefficient. A pair's matrix, a sheet-qualified reference,
+            ' gets the multivariate copula below.
+            If count_column = 2 And (IsNothing(rg.Offset(1, 0).Value)) And Left(cell, 1) <> "'" Then
                 Dim param As String
                 param = "'" & currentWorksheet.Name & "'!" & destvalue
                 ' A non-numeric coefficient is looked up as a range on the current sheet. If that

@@ -47,7 +47,7 @@ Partial Public Class AtRiskUtil
         })
 
         fitFunctionsList = New List(Of String)(New String() {"RiskFit(*", "RiskFitDistribution(*", "RiskFitStatistic(*", "RiskFitParameter(*"})
-        projectFunctionsList = New List(Of String)(New String() {"RiskProjectAddDelay(*", "RiskProjectAddCost(*", "RiskProjectRemoveTask(*", "RiskProjectResourceAdd(*", "RiskProjectResourceRemove(*", "RiskProjectResoourceUse(*"})
+        projectFunctionsList = New List(Of String)(New String() {"RiskProjectAddDelay(*", "RiskProjectAddCost(*", "RiskProjectRemoveTask(*", "RiskProjectResourceAdd(*", "RiskProjectResourceRemove(*", "RiskProjectResourceUse(*"})
         tsFunctionsList = New List(Of String)(New String() {"RiskTSTransform(*", "RiskTSIntegrate(*", "RiskTSSeasonality(*", "RiskTSSync(*"})
 
         deletedFunctionsList = New List(Of String)(New String() {
