@@ -154,7 +154,7 @@ Public Class LauncherBulk
                             oCount = oCount + 1
                         Else
                             If ConvSettings.getGenerateBulkReport Then
-                                reportForm.AddDataConverted(itm.Name + IIf(ext <> "", "." + ext, ""), 0, Nothing, GetLastWriteFile(sourcePath), sourcePath, GetLocalization("Conversion aborted"))
+                                reportForm.AddDataConverted(itm.Name + IIf(ext <> "", "." + ext, ""), 0, Nothing, GetLastWriteFile(itm.FullName), sourcePath, GetLocalization("Conversion aborted"))
                             End If
                             If ConvSettings.getCreateWorkbook Then
                                 Me.ChangeMainSheet(itm.Name, 0, sourcePath, Nothing, GetLocalization("Conversion aborted"))
@@ -168,7 +168,7 @@ Public Class LauncherBulk
                     End If
                 Catch ex As Exception
                     If ConvSettings.getGenerateBulkReport Then
-                        reportForm.AddDataConverted(itm.Name + IIf(ext <> "", "." + ext, "") + ext, 0, Nothing, GetLastWriteFile(sourcePath), sourcePath, GetLocalization("Failed") + ": " + ex.Message)
+                        reportForm.AddDataConverted(itm.Name, 0, Nothing, GetLastWriteFile(itm.FullName), sourcePath, GetLocalization("Failed") + ": " + ex.Message)
                     End If
                     If ConvSettings.getCreateWorkbook Then
                         Me.ChangeMainSheet(itm.Name, 0, sourcePath, Nothing, GetLocalization("Failed") + ": " + ex.Message)
