@@ -57,6 +57,8 @@ Partial Public Class CrystalBallUtil
         Dim functionWasCB As Boolean
 
         nextPart = ""
+        ' A shift belongs to the one CB call that sets it, not to the later calls in the cell.
+        stringmap.addElement("shift", Nothing)
 
         functionWasCB = False
 

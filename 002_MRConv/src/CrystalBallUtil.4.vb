@@ -96,9 +96,9 @@ Partial Public Class CrystalBallUtil
                         .Range("B" & i.ToString()).Value = reportModel.getDataSource(i - 2).cell()
                         .Range("C" & i.ToString()).Value = Mid(reportModel.getDataSource(i - 2).oldformula(), 1)
                         If reportModel.getDataSource(i - 2).converted Then
-                            ' Converted formulas lose their first character here. Mid is 1-based,
-                            ' so start 2 skips one character while start 1 keeps the whole string.
-                            .Range("D" & i.ToString()).Value = Mid(reportModel.getDataSource(i - 2).newformula(), 2)
+                            ' Converted formulas lose their leading "=" here; a decision variable's
+                            ' value has none and is shown whole.
+                            .Range("D" & i.ToString()).Value = Mid(reportModel.getDataSource(i - 2).newformula(), If(reportModel.getDataSource(i - 2).newformula().StartsWith("="), 2, 1))
                         Else
                             .Range("D" & i.ToString()).Value = Mid(reportModel.getDataSource(i - 2).newformula(), 1)
                         End If

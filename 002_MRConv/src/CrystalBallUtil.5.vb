@@ -250,7 +250,7 @@ Partial Public Class CrystalBallUtil
         End While
     End Sub
 
-    Public Sub createcorrelationdata(ByVal correlationMap As ThirdStringMap, ByVal correlationPositions As StringMap)
+    Public Sub createcorrelationdata(ByVal correlationMap As ThirdStringMap, ByRef correlationPositions As StringMap)
         Dim sheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim range As Microsoft.Office.Interop.Excel.Range
         Dim range2 As Microsoft.Office.Interop.Excel.Range

@@ -33,8 +33,8 @@ Module Program
                 End Try
             End If
             If mode = "crystalball" Then
-                ' The place where Crystal Ball is loaded into Excel, as a user starts it before
-                ' converting (its stand-in comes with the Crystal Ball conversion).
+                ' Crystal Ball is loaded into Excel, as a user starts it before converting.
+                CrystalBall.AddIn.Load(app)
             End If
             If Not ATRISKForm.IsAllowed() Then Return
             Dim converter As New ATRISKForm
