@@ -695,7 +695,6 @@ Partial Public Class AtRiskUtil
         Dim eq As String = stringmap.findElement("corrMat").ToString
         If eq.Length > 0 Then
           Dim c As Char = eq.Chars(0)
-          Dim c2 As Char = eq.Chars(1)
           ' A reference that starts with a quoted sheet name gets one extra apostrophe before
           ' being written.
           If c = "'" Then eq = "'" & eq

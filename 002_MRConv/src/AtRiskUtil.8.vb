@@ -358,13 +358,18 @@ Partial Public Class AtRiskUtil
             destvalue = rg.Value.ToString
 
             ' A single row of exactly two cells with nothing below is treated as a bivariate pair,
-            ' and its last cell holds the coefficient. A pair's matrix, a sheet-qualified reference,
-            ' gets the multivariate copula below.
-            If count_column = 2 And (IsNothing(rg.Offset(1, 0).Value)) And Left(cell, 1) <> "'" Then
+            ' and its last cell holds the coefficient. A pair's matrix, a sheet-qualified reference
+            ' or a workbook name of more than one cell, gets the multivariate copula below.
+            Dim isMatrix As Boolean = Left(cell, 1) = "'"
+            Try
+                isMatrix = isMatrix Or excelData.getMasterWorkbook().Names.Item(cell).RefersToRange.Count > 1
+            Catch ex As Exception
+            End Try
+            If count_column = 2 And (IsNothing(rg.Offset(1, 0).Value)) And Not isMatrix Then
                 Dim param As String
-                param = "'" & currentWorksheet.Name & "'!" & destvalue
-                ' A non-numeric coefficient is looked up as a range on the current sheet. If that
-                ' fails, the sheet-qualified reference built above is kept.
+                param = If(IsNumeric(destvalue), destvalue, "'" & currentWorksheet.Name & "'!" & destvalue)
+                ' A number is used as it is. A non-numeric coefficient is looked up as a range on the
+                ' current sheet. If that fails, the sheet-qualified reference built above is kept.
                 If Not (IsNumeric(destvalue)) Then
                     Try
                         destvalue = currentWorksheet.Range(destvalue).Value.ToString

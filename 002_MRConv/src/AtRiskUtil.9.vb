@@ -248,7 +248,6 @@ Partial Public Class AtRiskUtil
                 If forforvar.Length > 0 Then
                     Dim forforchar2 As Char = forforvar.Chars(0)
 
-                    Dim forforcharlast As Char = forforvar.Chars(1)
                     ' Excel drops one leading apostrophe as a text marker. Adding a second one
                     ' keeps the quoted sheet name, so the cell text still equals the map key that
                     ' CreateCopulas_For_RiskCopula reads back.

@@ -176,10 +176,13 @@ Partial Public Class CrystalBallUtil
                 If (range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString <> "") Then
                     tempstring = removeBrackets(extractLastWord(range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString))
 
-                    ' Unqualified references get the current worksheet name, so keys have the same
-                    ' "='sheet'!cell" form as the row key built below and line up in the matrix.
+                    ' Unqualified references get the current worksheet name, and qualified ones their
+                    ' sheet in quotes, so keys have the same "='sheet'!cell" form as the row key built
+                    ' below and line up in the matrix.
                     If InStr(tempstring, "!") = 0 Then
                         tempstring = "='" & map.findElement("wsname").ToString & "'!" & tempstring
+                    Else
+                        tempstring = "='" & Left(tempstring, InStrRev(tempstring, "!") - 1).Trim("'"c) & "'" & Mid(tempstring, InStrRev(tempstring, "!"))
                     End If
 
                     tempstring2 = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 8).Formula.ToString

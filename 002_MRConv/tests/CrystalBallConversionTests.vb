@@ -4,10 +4,10 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 Public Class CrystalBallConversionTests
 
-    Private Shared Sub Fill(ws As Excel.Worksheet, rows As Object()())
+    Private Shared Sub Fill(ws As Excel.Worksheet, rows As Object()(), Optional first As Integer = 1)
         For r As Integer = 0 To rows.Length - 1
             For c As Integer = 0 To rows(r).Length - 1
-                If rows(r)(c) IsNot Nothing Then ws.Cells(r + 1, c + 1).Value = rows(r)(c)
+                If rows(r)(c) IsNot Nothing Then ws.Cells(r + first, c + 1).Value = rows(r)(c)
             Next
         Next
     End Sub
@@ -91,6 +91,21 @@ Public Class CrystalBallConversionTests
     End Sub
 
     <Fact>
+    Public Sub CorrelationWithAnAssumptionOnAnotherSheetKeepsItsCoefficient()
+        Dim app As New Excel.Application
+        Dim wb As Excel.Workbook = ModelBook(app)
+        Dim other As Excel.Worksheet = wb.Sheets.Add(After:=wb.Sheets("Inputs"))
+        other.Name = "Sheet2"
+        Put(other, "C2", "5")
+        Fill(wb.Sheets("CBModel"), {({"Assumption", "Sheet2", "C2", "Rate", "Normal", "Mean", 5, "Std. Dev.", 1}), ({"Correlation", "Inputs", "C5", "Sheet2!C2", -0.3})}, 14)
+        wb.Sheets("Inputs").Activate()
+        CrystalBall.AddIn.Load(app)
+        Call New CrystalBallUtil(Settings(True, False, False), New ExcelData(), app).startCrystalBallConversion()
+        Assert.Equal({"=LantarioNormal(100,10,MRCorrelation!$A$6)", "=LantarioNormal(5,1,MRCorrelation!$C$6)"}, {CStr(wb.Sheets("Inputs").Range("C5").Formula), CStr(other.Range("C2").Formula)})
+        Assert.Equal({"1", "0.5", "-0.3", "0.5", "1", "0", "-0.3", "0", "1"}, wb.Sheets("MRCorrelation").Range("B2:D4").Cells.Cast(Of Excel.Range).Select(Function(c) CStr(c.Text)))
+    End Sub
+
+    <Fact>
     Public Sub OnlyTickedKindsAreConvertedAndOnlyWithCrystalBallRunning()
         Dim app As New Excel.Application
         Dim wb As Excel.Workbook = ModelBook(app)
@@ -125,7 +140,7 @@ Public Class CrystalBallConversionTests
         converter.parseAssumptionArguments(map, "Normal", args, refs, "C5")
         converter.parseCorrelation(map, cell, correlations)
         Assert.Equal(New Object() {"1000", Nothing, "3", "C5"}, {args.findElement("Mean"), args.findElement("Std. Dev."), args.findElement("Location"), refs.findElement("Std. Dev.")})
-        Assert.Equal(New Object() {"0.5", "='Inputs'!D1", 11}, {correlations.findElement("='Inputs'!C5", "='Inputs'!C6"), correlations.findElement("='Inputs'!C5", "Other!C7"), CInt(map.findElement("reportrow"))})
+        Assert.Equal(New Object() {"0.5", "='Inputs'!D1", 11}, {correlations.findElement("='Inputs'!C5", "='Inputs'!C6"), correlations.findElement("='Inputs'!C5", "='Other'!C7"), CInt(map.findElement("reportrow"))})
 
         Dim dec As New StringMap, decRefs As New StringMap
         map.addElement("reportrow", "12")

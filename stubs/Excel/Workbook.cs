@@ -214,6 +214,13 @@ namespace Microsoft.Office.Interop.Excel
 
         internal void Add(string local, string refersTo, Worksheet sheet) => List.Add(new DefinedName(book, local, refersTo, sheet));
 
+        /// <summary>A name of the workbook, as Names.Add("Rate", "=Sheet1!$A$1").</summary>
+        public Name Add(object Name, object RefersTo)
+        {
+            Add(Convert.ToString(Name, CultureInfo.InvariantCulture), Convert.ToString(RefersTo, CultureInfo.InvariantCulture), null);
+            return List.Last();
+        }
+
         /// <summary>The name of the sheet if it has one of that text, else the workbook's.</summary>
         internal DefinedName Find(string local, Worksheet sheet) =>
             List.FirstOrDefault(n => n.Sheet == sheet && sheet != null && string.Equals(n.Local, local, StringComparison.OrdinalIgnoreCase))
