@@ -710,7 +710,6 @@ Partial Public Class AtRiskUtil
     Else
       'If corrdep
       If Not stringmap.findElement("corrDepMat") Is Nothing Then
-        Dim tstr1 As String
         namestr = stringmap.findElement("corrDepMat").ToString
         Dim tws As Excel.Worksheet = excelData.getCorrelationSheet
         namestr = namestr.Substring(namestr.IndexOf("!") + 1)
@@ -718,15 +717,11 @@ Partial Public Class AtRiskUtil
         ind = 0
 
 
-        ' Here the row offset adds each earlier entry's numeric value plus one. With earlier
-        ' values 3 and 1 the offset is 3+1+1+1 = 6, so the block starts at A7.
+        ' Blocks sit two rows apart, as in the matrix branch above, so the third entry starts at
+        ' offset 4, which is row 5.
         If tempind > 1 Then
           For i = 1 To tempind - 1
-            tstr1 = correlationmap.findElement(correlationmap.getKey(i)).ToString
-            If IsNumeric(tstr1) Then
-              ind += tstr1
-            End If
-            ind = ind + 1
+            ind += 2
           Next
         End If
 

@@ -358,11 +358,12 @@ Partial Public Class AtRiskUtil
             destvalue = rg.Value.ToString
 
             ' A single row of exactly two cells with nothing below is treated as a bivariate pair,
-            ' and its last cell holds the coefficient. A pair's matrix, a sheet-qualified reference
-            ' or a workbook name of more than one cell, gets the multivariate copula below.
+            ' and its last cell holds the coefficient. A pair's matrix, a quoted sheet-qualified
+            ' reference or a reference or workbook name of more than one cell, gets the
+            ' multivariate copula below.
             Dim isMatrix As Boolean = Left(cell, 1) = "'"
             Try
-                isMatrix = isMatrix Or excelData.getMasterWorkbook().Names.Item(cell).RefersToRange.Count > 1
+                isMatrix = isMatrix Or excelData.getMasterWorkbook().Application.Range(cell).Count > 1
             Catch ex As Exception
             End Try
             If count_column = 2 And (IsNothing(rg.Offset(1, 0).Value)) And Not isMatrix Then
