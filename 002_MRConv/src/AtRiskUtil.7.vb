@@ -736,8 +736,9 @@ Partial Public Class AtRiskUtil
         Dim ran As Excel.Range = range
 
         range = tws.Range(ran, range.Offset(0, ind2))
-        ' The RiskDepC coefficient is written across the block as an array formula.
-        CType(range, Excel.Range).FormulaArray = stringmap.findElement("corrCoeff")
+        ' The RiskDepC coefficient is written across the block as an array formula. RiskIndepC has
+        ' none, so it leaves the block as its partner wrote it, whichever cell comes first.
+        If Not stringmap.findElement("corrCoeff") Is Nothing Then CType(range, Excel.Range).FormulaArray = stringmap.findElement("corrCoeff")
 
 
         ' corrIndex is "1" for RiskIndepC and "2" for RiskDepC, which selects column A or B of

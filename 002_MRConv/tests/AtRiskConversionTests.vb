@@ -178,15 +178,16 @@ Public Class AtRiskConversionTests
         Assert.True(Task.Run(Sub() Convert(wb)).Wait(60000), "the conversion did not end")
         Assert.Equal(expected.Values, Enumerable.Range(1, expected.Count).Select(Function(r) F(wb, "Sheet1", "A" & r)))
 
-        ' A one-letter and a cross-sheet matrix name, a literal RiskDepC coefficient after them, and
-        ' a 2x2 matrix on another sheet.
+        ' A one-letter and a cross-sheet matrix name, a literal RiskDepC coefficient after them, a
+        ' 2x2 matrix on another sheet, and a RiskDepC cell above its RiskIndepC partner.
         wb = Book("Model!E1=1", "Model!F1=0.5", "Model!E2=0.5", "Model!F2=1",
                   "Model!A1==RiskNormal(1,2,RiskCorrmat(M,1))", "Model!A2==RiskNormal(3,4,RiskCorrmat(M,2))", "Model!A3==RiskTriang(1,2,5)",
                   "Model!A4==RiskNormal(1,2,RiskCorrmat(CorrN,1))", "Data!B2==RiskNormal(3,4,RiskCorrmat(CorrN,2))",
                   "Model!G1=Gaussian", "Model!G2=1", "Model!H2=0.5", "Model!G3=0.5", "Model!H3=1", "Model!A5==RiskNormal(5,1,RiskCopula(C,1))",
                   "Model!A6==RiskNormal(1,2,RiskIndepC(""x""))", "Model!A7==RiskNormal(3,4,RiskDepC(""x"",0.8))",
                   "Mats!E1=1", "Mats!F1=0.5", "Mats!E2=0.5", "Mats!F2=1",
-                  "Model!A8==RiskNormal(1,2,RiskCorrmat(Mats!$E$1:$F$2,1))", "Model!A9==RiskNormal(3,4,RiskCorrmat(Mats!$E$1:$F$2,2))")
+                  "Model!A8==RiskNormal(1,2,RiskCorrmat(Mats!$E$1:$F$2,1))", "Model!A9==RiskNormal(3,4,RiskCorrmat(Mats!$E$1:$F$2,2))",
+                  "Model!A10==RiskNormal(3,4,RiskDepC(""y"",-0.3))", "Model!A11==RiskNormal(1,2,RiskIndepC(""y""))")
         wb.Names.Add("M", "=Model!$E$1:$F$2")
         wb.Names.Add("C", "=Model!$G$1:$H$3")
         wb.Names.Add("CorrN", "=Model!$E$1:$F$2")
@@ -196,9 +197,11 @@ Public Class AtRiskConversionTests
                       "=LantarioNormal(1,2,'MRCorrelation'!$A$3)", "=LantarioNormal(3,4,'MRCorrelation'!$B$3)", "=LantarioCopulaMultiNormal('Model'!M)",
                       "=LantarioCopulaMultiNormal('Model'!CorrN)", "=LantarioNormal(5,1,'MRCopulas'!$A$1)", "=LantarioCopulaBiNormal('Model'!$G$2:$H$3)",
                       "=LantarioNormal(1,2,'MRCorrelation'!$A$5)", "=LantarioNormal(3,4,'MRCorrelation'!$B$5)", "=LantarioCopulaBiNormal(0.8)",
-                      "=LantarioNormal(1,2,'MRCorrelation'!$A$7)", "=LantarioNormal(3,4,'MRCorrelation'!$B$7)", "=LantarioCopulaMultiNormal(Mats!$E$1:$F$2)"},
+                      "=LantarioNormal(1,2,'MRCorrelation'!$A$7)", "=LantarioNormal(3,4,'MRCorrelation'!$B$7)", "=LantarioCopulaMultiNormal(Mats!$E$1:$F$2)",
+                      "=LantarioNormal(3,4,'MRCorrelation'!$B$9)", "=LantarioNormal(1,2,'MRCorrelation'!$A$9)", "=LantarioCopulaBiNormal(-0.3)"},
                      {"Model!A1", "Model!A2", "Model!A3", "Model!A4", "Data!B2", "MRCorrelation!B1", "MRCorrelation!B3", "Model!A5", "MRCopulas!A1",
-                      "Model!A6", "Model!A7", "MRCorrelation!B5", "Model!A8", "Model!A9", "MRCorrelation!B7"}.Select(at))
+                      "Model!A6", "Model!A7", "MRCorrelation!B5", "Model!A8", "Model!A9", "MRCorrelation!B7",
+                      "Model!A10", "Model!A11", "MRCorrelation!B9"}.Select(at))
     End Sub
 
 End Class
