@@ -23,134 +23,52 @@ namespace XLReaderLib
         /// </summary>
         public const string SimPrefix = "VoseSim";
         #endregion prefixes
-        #region verbose
         /// <summary>
         /// Each search string ends with "(" so one function name never matches inside a longer one.
         /// "VoseSimPercentile(" does not occur in "VoseSimPercentileD(", and
         /// "VoseSixSigmaProbDefectShift(" does not occur in "VoseSixSigmaProbDefectShiftLower(".
         /// </summary>
         public const string sVoseSimPercentile = "VoseSimPercentile(";
-        #endregion verbose
-        #region verbose
         public const string sVoseSimProbability = "VoseSimProbability(";
-        #endregion verbose
-        #region  VoseSimCorrelation
         public const string sVoseSimCorrelation = "VoseSimCorrelation(";
-        #endregion
-        #region  sVoseSimCorrelationMatrix
         public const string sVoseSimCorrelationMatrix = "VoseSimCorrelationMatrix(";
-        #endregion
-        #region  sVoseSimCofV
         public const string sVoseSimCofV = "VoseSimCofV(";
-        #endregion
-        #region sVoseSimCVARp
         public const string sVoseSimCVARp = "VoseSimCVARp(";
-        #endregion
-        #region sVoseSimCVARx
         public const string sVoseSimCVARx = "VoseSimCVARx(";
-        #endregion
-        #region  VoseSimKurtosis
         public const string sVoseSimKurtosis = "VoseSimKurtosis(";
-        #endregion
-        #region sVoseSimMin
         public const string sVoseSimMin = "VoseSimMin(";
-        #endregion
-        #region sVoseSimMax
         public const string sVoseSimMax = "VoseSimMax(";
-        #endregion
-        #region sVoseSimMSE
         public const string sVoseSimMSE = "VoseSimMSE(";
-        #endregion
-        #region sVoseSimMean
         public const string sVoseSimMean = "VoseSimMean(";
-        #endregion
-        #region sVoseSimMeanDeviation
         public const string sVoseSimMeanDeviation = "VoseSimMeanDeviation(";
-        #endregion
-        #region sVoseSimStdev
         public const string sVoseSimStdev = "VoseSimStdev(";
-        #endregion
-        #region sVoseSimSkewness
         public const string sVoseSimSkewness = "VoseSimSkewness(";
-        #endregion
-        #region sVoseSimSemiVariance
         public const string sVoseSimSemiVariance = "VoseSimSemiVariance(";
-        #endregion
-        #region  sVoseSimSemiStdev
         public const string sVoseSimSemiStdev = "VoseSimSemiStdev(";
-        #endregion
-        #region sVoseSimTable
         public const string sVoseSimTable = "VoseSimTable(";
-        #endregion
-        #region sVoseSimVariance
         public const string sVoseSimVariance = "VoseSimVariance(";
-        #endregion
-        #region sVoseSimValue
         public const string sVoseSimValue = "VoseSimValue(";
-        #endregion 
-        #region sVoseCopulaMultiNormal
         public const string sVoseCopulaMultiNormal = "VoseCopulaMultiNormal(";
-        #endregion
-        #region sVoseCopulaMultiT
         public const string sVoseCopulaMultiT = "VoseCopulaMultiT(";
-        #endregion
-        #region sVoseSimMoments
         public const string sVoseSimMoments = "VoseSimMoments(";
-        #endregion
-        #region sVosePrecisionProbability
         public const string sVosePrecisionProbability = "VosePrecisionProbability(";
-        #endregion
-        #region sVosePrecisionPercentile
         public const string sVosePrecisionPercentile = "VosePrecisionPercentile(";
-        #endregion
-        #region  sVoseSimSensitivityMean
         public const string sVoseSimSensitivityMean = "VoseSimSensitivityMean(";
-        #endregion  
-        #region sVoseSimSensitivityPercentile
         public const string sVoseSimSensitivityPercentile = "VoseSimSensitivityPercentile(";
-        #endregion
-        #region sVoseSixSigmaDefectPPM
         public const string sVoseSixSigmaDefectPPM = "VoseSixSigmaDefectPPM(";
-        #endregion
-        #region sVoseSixSigmaProbDefectShift
         public const string sVoseSixSigmaProbDefectShift = "VoseSixSigmaProbDefectShift(";
-        #endregion
-        #region sVoseSixSigmaProbDefectShiftLower
         public const string sVoseSixSigmaProbDefectShiftLower = "VoseSixSigmaProbDefectShiftLower(";
-        #endregion 
-        #region sVoseSixSigmaProbDefectShiftUpper
         public const string sVoseSixSigmaProbDefectShiftUpper = "VoseSixSigmaProbDefectShiftUpper(";
-        #endregion
-        #region sVoseSixSigmaDefectShiftPPMLower
         public const string sVoseSixSigmaDefectShiftPPMLower = "VoseSixSigmaDefectShiftPPMLower(";
-        #endregion
-        #region sVoseSixSigmaDefectShiftPPMUpper
         public const string sVoseSixSigmaDefectShiftPPMUpper = "VoseSixSigmaDefectShiftPPMUpper(";
-        #endregion 
-        #region sVoseSixSigmaSigmaLevel
         public const string sVoseSixSigmaSigmaLevel = "VoseSixSigmaSigmaLevel(";
-        #endregion
-        #region sVoseSixSigmaYield
         public const string sVoseSixSigmaYield = "VoseSixSigmaYield(";
-        #endregion
-        #region sVoseSixSigmaDefectShiftPPM
         public const string sVoseSixSigmaDefectShiftPPM = "VoseSixSigmaDefectShiftPPM(";
-        #endregion
-        #region sVoseSimPercentileD
         public const string sVoseSimPercentileD = "VoseSimPercentileD(";
-        #endregion
-        #region sVoseSimProbabilityD
         public const string sVoseSimProbabilityD = "VoseSimProbabilityD(";
-        #endregion
-        #region sVoseSimTVARp
         public const string sVoseSimTVARp = "VoseSimTVARp(";
-        #endregion
-        #region sVoseSimTVARx
         public const string sVoseSimTVARx = "VoseSimTVARx(";
-        #endregion
-        #region sVoseSimMode
         public const string sVoseSimMode = "VoseSimMode(";
-        #endregion
         #endregion
         /// <summary>
         /// Common signature of every handler. It returns true only when it rewrote the formula.
