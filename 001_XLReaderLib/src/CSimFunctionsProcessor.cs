@@ -111,41 +111,18 @@ namespace XLReaderLib
         /// something sets them back to zero.
         /// </summary>
         public static int g_SimCofVec_Refs_map_cnt_funcs = 0;   //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimKurtosisVec_Refs_map_cnt_funcs = 0;  //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimMinVec_Refs_map_cnt_funcs = 0;   //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimMaxVec_Refs_map_cnt_funcs = 0;   //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimMSEVec_Refs_map_cnt_funcs = 0;   //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimMeanVec_Refs_map_cnt_funcs = 0;  //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimStdevVec_Refs_map_cnt_funcs = 0; //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimSkewnessVec_Refs_map_cnt_funcs = 0;  //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimSemiVarianceVec_Refs_map_cnt_funcs = 0;  //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimTableVec_Refs_map_cnt_funcs = 0; //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion
-        #region other counters
         public static int g_SimVarianceVec_Refs_map_cnt_funcs = 0;  //the number of processed functions of this type, so the function arguments in map can be limited
-        #endregion 
-        #region other counters
         public static int g_SimValueVec_Refs_map_cnt_funcs = 0; //the number of processed functions of this type, so the function arguments in map can be limited
         #endregion
-        #region g_SimsCount
 
         /// <summary>
         /// A value above 1 makes the copula handlers emit the _MultiSim form, which takes the
@@ -153,7 +130,6 @@ namespace XLReaderLib
         /// index.
         /// </summary>
         public static int g_SimsCount = 1; //the number of replications in a vectorized call
-        #endregion
         #region check for copula function references
         // A1-style references (optionally sheet-qualified), plain numbers and
         // defined names that may appear as copula arguments.
