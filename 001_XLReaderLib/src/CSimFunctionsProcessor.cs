@@ -428,15 +428,14 @@ namespace XLReaderLib
                 if (rows == cols) 
                 {
                   // One slot per row of the matrix. For example, a 3x3 range reserves 3 slots.
-                  int cnt_sim_percentile_funcs = rows;                                     
                   TypeOfProcessedFunction = (int)TBFuncHandlerType.FB_SIMCORRELATION_MATRIX;
                         // Example: shared counter 7 and matrix counter 0 on a 3x3 range give
                         // "MRSmCrM(7,3,0,", then the original arguments.
                         newFormula = strFormula. 
-                            ReplaceIgnoreCase(sVoseSimCorrelationMatrix, "MRSmCrM(" + g_SimPercentile_cnt_funcs + "," + cnt_sim_percentile_funcs + "," + g_CoreCacheSimCorrelationMatrix_cnt_fnc + ",");
+                            ReplaceIgnoreCase(sVoseSimCorrelationMatrix, "MRSmCrM(" + g_SimPercentile_cnt_funcs + "," + rows + "," + g_CoreCacheSimCorrelationMatrix_cnt_fnc + ",");
                         // Moves the shared counter past the reserved rows: 7 + 3 = 10 in the
                         // example.
-                        g_SimPercentile_cnt_funcs += cnt_sim_percentile_funcs;
+                        g_SimPercentile_cnt_funcs += rows;
                         g_CoreCacheSimCorrelationMatrix_cnt_fnc++;
                         return true; //done so we return true
                 }
