@@ -769,7 +769,7 @@ namespace XLReaderLib
         {//Process_SimVariance
             if (strFormula.IndexOf(sVoseSimVariance, StringComparison.OrdinalIgnoreCase) > -1)
             {
-                TypeOfProcessedFunction = (int)(TBFuncHandlerType.FB_SIM_VARIANCE);
+                TypeOfProcessedFunction = (int)TBFuncHandlerType.FB_SIM_VARIANCE;
                 newFormula = strFormula.ReplaceIgnoreCase(sVoseSimVariance, "MRSmVr(" + g_SimVarianceVec_Refs_map_cnt_funcs++ + ",");                
                 return true; //done so we return true
             }//if
@@ -970,7 +970,7 @@ namespace XLReaderLib
                 // The index is taken only after every check has passed, so a rejected call leaves
                 // no gap in the sequence.
                 int map = g_CopulaMultiNormal_Refs_map_cnt_funcs++;
-                if (CSimFunctionsProcessor.g_SimsCount > 1)
+                if (g_SimsCount > 1)
                 {
                     // vectorized: the multiple-output form also receives the arguments
                     newFormula = prefix + "MRCpMN_MultiSim(" + map + "," + args + suffix;
@@ -1028,7 +1028,7 @@ namespace XLReaderLib
                 // Reached only when every check has passed, so the MultiT indices stay
                 // consecutive.
                 int map = g_CopulaMultiT_Refs_map_cnt_funcs++;
-                if (CSimFunctionsProcessor.g_SimsCount > 1)
+                if (g_SimsCount > 1)
                 {
                     // vectorized: see Process_CopulaMultiNormal
                     string originalArgs = strFormula.Substring(iOpen + 1, iClose - iOpen - 1);
