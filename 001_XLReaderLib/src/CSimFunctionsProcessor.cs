@@ -7,7 +7,7 @@ using DocumentFormat.OpenXml.Spreadsheet;
 namespace XLReaderLib
 {
     /// <summary>
-    /// @brief Class provides public functions to parse and process customer formulas in Excel files 
+    /// @brief Class provides public functions to parse and process custom formulas in Excel files 
     /// </summary>
     internal class CSimFunctionsProcessor
     {//class        
@@ -346,7 +346,7 @@ namespace XLReaderLib
             // The name is found and replaced whatever its letter case.
             if (strFormula.IndexOf(sVoseSimPercentile, StringComparison.OrdinalIgnoreCase) > -1)
             {
-                TypeOfProcessedFunction = (int)TBFuncHandlerType.FB_SIMPERCENTILE; //current function counter; the function pos lookup table can return reference for this function
+                TypeOfProcessedFunction = (int)TBFuncHandlerType.FB_SIMPERCENTILE; //set the type of the function handler for this formula
                 // Every occurrence of the name in the cell gets the same slot index, because
                 // Replace runs once with a single value. The counter then advances by 1 per cell,
                 // not per occurrence. Example: counter 4 gives "VoseSimPercentile(A1,0.9)" ->
@@ -1138,7 +1138,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaDefectPPM
+        }//Process_SixSigmaDefectPPM
 
         public static bool Process_SixSigmaProbDefectShift(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaProbDefectShift
@@ -1149,7 +1149,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaProbDefectShift
+        }//Process_SixSigmaProbDefectShift
 
         public static bool Process_SixSigmaProbDefectShiftLower(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaProbDefectShiftLower
@@ -1162,7 +1162,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaProbDefectShiftLower
+        }//Process_SixSigmaProbDefectShiftLower
 
         public static bool Process_SixSigmaProbDefectShiftUpper(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaProbDefectShiftUpper
@@ -1173,7 +1173,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaProbDefectShiftUpper
+        }//Process_SixSigmaProbDefectShiftUpper
 
         public static bool Process_SixSigmaDefectShiftPPMLower(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaDefectShiftPPMLower
@@ -1184,7 +1184,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaDefectShiftPPMLower
+        }//Process_SixSigmaDefectShiftPPMLower
 
         public static bool Process_SixSigmaDefectShiftPPMUpper(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaDefectShiftPPMUpper
@@ -1195,7 +1195,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaDefectShiftPPMUpper
+        }//Process_SixSigmaDefectShiftPPMUpper
 
         public static bool Process_SixSigmaSigmaLevel(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaSigmaLevel
@@ -1206,7 +1206,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaSigmaLevel
+        }//Process_SixSigmaSigmaLevel
 
         public static bool Process_SixSigmaYield(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaYield
@@ -1217,7 +1217,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaYield
+        }//Process_SixSigmaYield
 
         public static bool Process_SixSigmaDefectShiftPPM(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SixSigmaDefectShiftPPM
@@ -1228,7 +1228,7 @@ namespace XLReaderLib
                 return true; //done so we return true
             }//if
             return false;
-        }//embed Process_SixSigmaDefectShiftPPM
+        }//Process_SixSigmaDefectShiftPPM
 
         public static bool Process_SimPercentileD(ref string strRef, ref string strFormula, ref string newFormula, ref int TypeOfProcessedFunction)
         {//Process_SimPercentileD
