@@ -898,10 +898,10 @@ namespace XLReaderLib
             return s_rxCopulaA1Ref.IsMatch(arg) || s_rxCopulaName.IsMatch(arg);
         }
 
-        private static System.Collections.Generic.List<string> CopulaSplitArgs(string args)
+        private static List<string> CopulaSplitArgs(string args)
         {
-            System.Collections.Generic.List<string> parts =
-                new System.Collections.Generic.List<string>();
+            List<string> parts =
+                new List<string>();
             // Only commas at depth 0 separate arguments. Commas inside parens, braces or quotes
             // stay inside one argument.
             int depth = 0, start = 0;
@@ -1008,7 +1008,7 @@ namespace XLReaderLib
                 int iOpen = iKey + FUNC_NAME.Length; //the opening paren of the call
                 int iClose = CopulaCallEnd(strFormula, iOpen);
                 if (iClose == -1) return false; //unterminated call
-                System.Collections.Generic.List<string> parts =
+                List<string> parts =
                     CopulaSplitArgs(strFormula.Substring(iOpen + 1, iClose - iOpen - 1));
                 // Exactly two top-level arguments are required. One or three arguments leave the
                 // formula unchanged.
