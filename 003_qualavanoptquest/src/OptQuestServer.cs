@@ -1000,7 +1000,7 @@ namespace qualavan.optquest
                 return;
             }
             // Unknown IDs, and IDs already passed to AddSuggestedSolution, throw -12001.
-            throw new Exception(((int)-12001).ToString()); 
+            throw new Exception((-12001).ToString()); 
 	    }
 	    public void RejectSolution(int solutionID)
 	    {
@@ -1031,13 +1031,13 @@ namespace qualavan.optquest
                 }
                 // -12001 is the same code EvaluateComplete, GetNthBestSolution and
                 // AddSuggestedSolution throw for an unknown solution.
-                throw new Exception(((int)-12001).ToString()); 
+                throw new Exception((-12001).ToString()); 
             }
             if (suggestedSolutions.TryGetValue(solutionID, out solution))
             {
                 return solution;
             }
-            throw new Exception(((int)-12001).ToString()); 
+            throw new Exception((-12001).ToString()); 
         }
     }	
 }
