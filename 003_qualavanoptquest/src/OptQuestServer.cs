@@ -942,8 +942,8 @@ namespace qualavan.optquest
 
 	    public int GetIterationSolution(int iteration)	
 	    {
-            // A positive iteration resolves to the solution with that iteration number, and a
-            // negative suggested-solution ID is returned unchanged.
+            // A positive iteration resolves to the solution with that iteration number; for a
+            // negative suggested-solution ID the solution's own iteration number is returned.
             COptQuestSolution solution = getSolution(iteration);
 		    return solution.GetIteration();
 	    }
