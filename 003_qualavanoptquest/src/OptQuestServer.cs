@@ -942,8 +942,8 @@ namespace qualavan.optquest
 
 	    public int GetIterationSolution(int iteration)	
 	    {
-            // A positive iteration resolves to the solution with that iteration number, and a
-            // negative suggested-solution ID is returned unchanged.
+            // A positive iteration resolves to the solution with that iteration number; for a
+            // negative suggested-solution ID the solution's own iteration number is returned.
             COptQuestSolution solution = getSolution(iteration);
 		    return solution.GetIteration();
 	    }
@@ -1000,7 +1000,7 @@ namespace qualavan.optquest
                 return;
             }
             // Unknown IDs, and IDs already passed to AddSuggestedSolution, throw -12001.
-            throw new Exception(((int)-12001).ToString()); 
+            throw new Exception((-12001).ToString()); 
 	    }
 	    public void RejectSolution(int solutionID)
 	    {
@@ -1031,13 +1031,13 @@ namespace qualavan.optquest
                 }
                 // -12001 is the same code EvaluateComplete, GetNthBestSolution and
                 // AddSuggestedSolution throw for an unknown solution.
-                throw new Exception(((int)-12001).ToString()); 
+                throw new Exception((-12001).ToString()); 
             }
             if (suggestedSolutions.TryGetValue(solutionID, out solution))
             {
                 return solution;
             }
-            throw new Exception(((int)-12001).ToString()); 
+            throw new Exception((-12001).ToString()); 
         }
     }	
 }
