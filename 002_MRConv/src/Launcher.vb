@@ -408,7 +408,7 @@ nextcell:
                 End If
             End If
             WorkbookCurrentIndex = 0
-            Dim aString As String = GetLocalization.Invoke("Conversion report")
+            Dim defaultReportName As String = GetLocalization.Invoke("Conversion report")
             If settings.getloadtoSheet() Then
                 ' Existing sheet names are collected first so the report sheet gets a name that
                 ' does not collide.
@@ -417,7 +417,7 @@ nextcell:
                     listCurrentSheets.Add(activeWorksheet.Name)
                 Next
                 activeWorksheet = activeBook.Worksheets.Add
-                activeWorksheet.Name = Util.reportSheetName(settings.getReportName(), aString, listCurrentSheets)
+                activeWorksheet.Name = Util.reportSheetName(settings.getReportName(), defaultReportName, listCurrentSheets)
                 Try
                     activeWorksheet.Move(After:=activeBook.Worksheets(activeBook.Worksheets.Count))
                 Catch
@@ -425,14 +425,14 @@ nextcell:
             End If
 
             If settings.getloadtoBook() Then
-                Dim activeBook2 As Microsoft.Office.Interop.Excel.Workbook = xlApp.Workbooks.Add()
+                Dim reportBook As Microsoft.Office.Interop.Excel.Workbook = xlApp.Workbooks.Add()
                 Dim reportPath As String = Util.reportFolder(settings.getConvertedName(), activeBook.Path)
                 ' The file name is chosen by checking which candidates already exist in the report
                 ' folder.
-                Dim reportWorkbookFile As String = Util.reportWorkbookName(settings.getReportName(), aString, Function(f) File.Exists(Path.Combine(reportPath, f)))
-                activeBook2.SaveAs(Path.Combine(reportPath, reportWorkbookFile))
-                activeWorksheet = activeBook2.ActiveSheet
-                activeWorksheet.Name = Util.reportSheetName(settings.getReportName(), aString, New String() {})
+                Dim reportWorkbookFile As String = Util.reportWorkbookName(settings.getReportName(), defaultReportName, Function(f) File.Exists(Path.Combine(reportPath, f)))
+                reportBook.SaveAs(Path.Combine(reportPath, reportWorkbookFile))
+                activeWorksheet = reportBook.ActiveSheet
+                activeWorksheet.Name = Util.reportSheetName(settings.getReportName(), defaultReportName, New String() {})
             End If
 
             ' activeWorksheet is the sheet most recently created. If both options are set, only
@@ -506,9 +506,9 @@ nextcell:
         Dim activeBook As Microsoft.Office.Interop.Excel.Workbook = excelData.getMasterWorkbook()
         Dim rangeName As String = ""
         Dim nameList As New StringMap
-        For Each namey As Excel.Name In activeBook.Names
+        For Each definedName As Excel.Name In activeBook.Names
             Try
-                rangeName = namey.Name
+                rangeName = definedName.Name
             Catch ex As System.Exception
                 Continue For ' This name is not addressed to a range
             End Try
