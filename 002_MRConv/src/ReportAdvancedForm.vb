@@ -21,7 +21,7 @@ Public Class ReportAdvancedForm
         ListView_Errors.Columns.Add(Launcher.GetLocalization.Invoke("Error Description"), listViewWidth - firstColumnWidth)
 
         Dim key As String
-        Dim tmp As Object
+        Dim description As Object
         Dim lvi As ListViewItem
 
         ' Both lists are indexed from 1 to getSize.
@@ -29,13 +29,13 @@ Public Class ReportAdvancedForm
 
             key = reportModel.reportListWrongNames.getKey(i)
             lvi = ListView_Errors.Items.Add(key)
-            tmp = reportModel.reportListWrongNames.findElement(key)
+            description = reportModel.reportListWrongNames.findElement(key)
 
             ' With no message, or one equal to the name itself, the generic text is shown.
-            If tmp Is Nothing OrElse tmp.ToString = key Then
+            If description Is Nothing OrElse description.ToString = key Then
                 lvi.SubItems.Add(Launcher.GetLocalization.Invoke("The name is not recognized"))
             Else
-                lvi.SubItems.Add(tmp.ToString)
+                lvi.SubItems.Add(description.ToString)
             End If
         Next
 

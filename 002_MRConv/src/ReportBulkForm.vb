@@ -218,8 +218,8 @@ Public Class ReportBulkForm
             ' Column 1 is the hidden folderPath column holding DirectoryInfo.FullName. Matching is
             ' exact string equality, so the folder passed to AddDataConverted must be written the
             ' same way, including case and trailing separators.
-            Dim tmpstr As String = node.GetValue(1).ToString()
-            Dim models As IEnumerable(Of ReportBulkModel) = ConvertedList.Where(Function(r) r.folder = tmpstr)
+            Dim nodeFolder As String = node.GetValue(1).ToString()
+            Dim models As IEnumerable(Of ReportBulkModel) = ConvertedList.Where(Function(r) r.folder = nodeFolder)
             For Each toolModel As ReportBulkModel In models
                 ' The reference check keeps each model in the filtered list once, even if several
                 ' checked nodes lead to it.
@@ -258,14 +258,14 @@ Public Class ReportBulkForm
         ' is scaled by 100. For example, 0.5 and 1.0 with iCount 2 give 1.5 / 2 * 100 = 75.0.
         ' Since this is Double division, an empty list with iCount 0 gives NaN rather than an
         ' exception.
-        Dim tormain As Double = Math.Round(ConvertedList.Sum(Function(r) r.percent) / iCount * 100, 1)
+        Dim averagePercent As Double = Math.Round(ConvertedList.Sum(Function(r) r.percent) / iCount * 100, 1)
         ' Dictionary.Add throws on a duplicate key, so this method can run only once per form.
         ' Keys added earlier through AddDataConverted(key, value) must not match these localized
         ' labels.
         resultsDict.Add(Launcher.GetLocalization("Total number of models"), iCount.ToString)
         resultsDict.Add(Launcher.GetLocalization("Number of converted models"), oCount.ToString & " (" & Math.Round(oCount / iCount * 100, 1).ToString & "%)")
         resultsDict.Add(Launcher.GetLocalization("Failed count"), fCount.ToString & " (" & Math.Round(fCount / iCount * 100, 1).ToString & "%)")
-        resultsDict.Add(Launcher.GetLocalization("Average conversion success"), tormain.ToString & "%")
+        resultsDict.Add(Launcher.GetLocalization("Average conversion success"), averagePercent.ToString & "%")
 
         ' Bound as key/value pairs; column headers are hidden in the designer.
         GridControlResults.DataSource = resultsDict
