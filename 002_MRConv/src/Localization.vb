@@ -18,13 +18,13 @@ Public Class Localization
     '###############################################################
 
     Public Shared Function DetectRussionVersionByPath() As Boolean
-        Dim origsym As String = My.Application.Info.DirectoryPath
-        origsym = origsym.ToLower()
+        Dim appFolder As String = My.Application.Info.DirectoryPath
+        appFolder = appFolder.ToLower()
 
         ' The search starts at the fourth character, after a drive prefix such as "c:\".
-        If InStr(Start:=4, String1:=origsym, String2:="program files\modelrisk", Compare:=CompareMethod.Text) > 0 Then
+        If InStr(Start:=4, String1:=appFolder, String2:="program files\modelrisk", Compare:=CompareMethod.Text) > 0 Then
             IsRussionVersion = True
-        ElseIf InStr(Start:=4, String1:=origsym, String2:="program files (x86)\modelrisk", Compare:=CompareMethod.Text) > 0 Then
+        ElseIf InStr(Start:=4, String1:=appFolder, String2:="program files (x86)\modelrisk", Compare:=CompareMethod.Text) > 0 Then
             IsRussionVersion = True
         Else
             IsRussionVersion = False
@@ -76,7 +76,7 @@ sr.Peek() ' you need this!
 Dim usedEncoding As System.Text.Encoding = sr.CurrentEncoding
 sr.Close()
 
-Dim text2 As String = My.Computer.FileSystem.ReadAllText(file, usedEncoding)
+Dim fileText As String = My.Computer.FileSystem.ReadAllText(file, usedEncoding)
 
     '*********
  'read tokens for localization and fill dictionary
@@ -90,7 +90,7 @@ Dim posStartTag As Integer
 Dim posEndTag As Integer
 Dim key As String
 Dim value As String
-Dim newKey As String = ""
+Dim existingValue As String = ""
 
 Dim strDelim(2) As Char
  strDelim(0) = CChar(vbCr)
@@ -98,14 +98,14 @@ Dim strDelim(2) As Char
 
  ' Each entry reads <e>key<v>value</v></e>, with an optional <form=Name/> before the key.
  ' "<e><form=Main/>Open<v>Ouvrir</v></e>" yields key "Open" and value "Ouvrir".
- startPosition = text2.IndexOf("<e>", docElemPosition)
+ startPosition = fileText.IndexOf("<e>", docElemPosition)
     ' A malformed entry throws and ends parsing; entries read before it are kept.
     Try
         Do Until startPosition = -1
-            endPosition = text2.IndexOf("</e>", startPosition)
+            endPosition = fileText.IndexOf("</e>", startPosition)
 
             docElemPosition = endPosition + 1
-            docElem = text2.Substring(startPosition + 3, endPosition - (startPosition + 3))
+            docElem = fileText.Substring(startPosition + 3, endPosition - (startPosition + 3))
             strOriginalValue = String.Empty
 
             posStartTag = docElem.IndexOf("<v>")
@@ -123,9 +123,9 @@ Dim strDelim(2) As Char
             key = key.Trim(strDelim)
             value = value.Trim(strDelim)
             ' For a repeated key the first entry wins.
-            If dictionary.TryGetValue(key, newKey) = False Then dictionary.Add(key, value)
+            If dictionary.TryGetValue(key, existingValue) = False Then dictionary.Add(key, value)
 
-            startPosition = text2.IndexOf("<e>", docElemPosition)
+            startPosition = fileText.IndexOf("<e>", docElemPosition)
         Loop
     Catch ex As Exception
     End Try
