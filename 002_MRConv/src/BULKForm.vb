@@ -13,7 +13,7 @@ Public Class BULKForm
 		' GetActiveObject throws if no Excel instance is running. The message and the False result
 		' cover only the case where no workbook is open.
 		Dim xlapp As Microsoft.Office.Interop.Excel.Application =
-		CType(Globals.ExcelApplication, Microsoft.Office.Interop.Excel.Application)
+		Globals.ExcelApplication
 		If xlapp.ActiveWorkbook Is Nothing Then
 			MsgBox(Launcher.GetLocalization.Invoke("Open any existing Workbook to use " + productname + " Conversion Tools"))
 			allowed = False
@@ -90,7 +90,7 @@ Public Class BULKForm
 		Select Case m.Msg
 			' Message 3025 cancels the running bulk conversion through LauncherBulk.cts and
 			' re-enables only Convert. The message still goes on to the base handler afterwards.
-			Case 3025
+			Case ConversionProgress.WM_STOP_BULK
 				LauncherBulk.cts.Cancel()
 				convertBtn.Enabled = True
 		End Select
@@ -132,7 +132,7 @@ Public Class BULKForm
         ' Any failure of the help macro, not only a missing file, shows the same message.
         Try
             Dim xlappHelp As Microsoft.Office.Interop.Excel.Application =
-                CType(Globals.ExcelApplication, Microsoft.Office.Interop.Excel.Application)
+                Globals.ExcelApplication
 
             xlappHelp.Run("LantarioMRHelpLaunch", "Help_on_ModelRisk\AtRisk_Bulk_Conversion.htm")
 

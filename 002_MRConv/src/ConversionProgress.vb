@@ -12,7 +12,7 @@ Public Class ConversionProgress
     ' Written by ATRISKForm when message 2024 arrives.
     Public Shared m_ProgressWnd As IntPtr
 
-    Private Const WM_STOP_BULK As Integer = 3025
+    Friend Const WM_STOP_BULK As Integer = 3025
     Private Shared window As ConversionProgress
     Private Shared stopTarget As IntPtr
     Private Shared showStop As Boolean
