@@ -334,14 +334,14 @@ Public Class ReportBulkForm
     Private Sub ChartControlResult_CustomDrawSeriesPoint(sender As Object, e As CustomDrawSeriesPointEventArgs) Handles ChartControlResult.CustomDrawSeriesPoint
         'Coloring the pie-chart
         If e.SeriesPoint.Argument = Launcher.GetLocalization(">= 80% and <= 100%") Then
-            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(112, Byte), Integer), CType(CType(173, Byte), Integer), CType(CType(71, Byte), Integer))
-            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(112, Byte), Integer), CType(CType(173, Byte), Integer), CType(CType(71, Byte), Integer))
+            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(112, 173, 71)
+            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(112, 173, 71)
         ElseIf e.SeriesPoint.Argument = Launcher.GetLocalization(">= 50% and < 80%") Then
-            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(0, Byte), Integer))
-            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(192, Byte), Integer), CType(CType(0, Byte), Integer))
+            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(255, 192, 0)
+            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(255, 192, 0)
         ElseIf e.SeriesPoint.Argument = "< 50%" Then
-            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(237, Byte), Integer), CType(CType(125, Byte), Integer), CType(CType(49, Byte), Integer))
-            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(CType(CType(237, Byte), Integer), CType(CType(125, Byte), Integer), CType(CType(49, Byte), Integer))
+            e.SeriesDrawOptions.Color = System.Drawing.Color.FromArgb(237, 125, 49)
+            e.LegendDrawOptions.Color = System.Drawing.Color.FromArgb(237, 125, 49)
         End If
     End Sub
     ''' <summary>
