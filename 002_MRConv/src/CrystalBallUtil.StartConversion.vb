@@ -86,7 +86,7 @@ Partial Public Class CrystalBallUtil
                     .Range("A1").Value = Launcher.GetLocalization("Worksheet name")
                     .Range("B1").Value = Launcher.GetLocalization("Cell location")
                     .Range("C1").Value = Launcher.GetLocalization("Original")
-                    .Range("D1").Value = Launcher.GetLocalization(OPT_REPO_SCENARIO_NAME)
+                    .Range("D1").Value = Launcher.GetLocalization("Converted")
                     .Range("E1").Value = Launcher.GetLocalization("Conversion comments")
                     .Range("A1").ShrinkToFit = True
                     ' Row 1 holds the headers, so row i shows data entry i-2. With 3 entries, rows
