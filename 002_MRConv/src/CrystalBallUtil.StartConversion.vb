@@ -45,8 +45,8 @@ Partial Public Class CrystalBallUtil
                 Dim report As New reportForm(reportModel)
                 report.Show()
                 If (reportModel.reportListWrongNames.getSize > 0) Then
-                    Dim report_ As New ReportAdvancedForm(reportModel, report.Bottom)
-                    report_.Show()
+                    Dim advancedReport As New ReportAdvancedForm(reportModel, report.Bottom)
+                    advancedReport.Show()
                 End If
             End If
 
