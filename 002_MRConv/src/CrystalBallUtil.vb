@@ -63,15 +63,15 @@ Partial Public Class CrystalBallUtil
     Private Sub ReadCBOptSetup()
         OptTrace("ReadCBOptSetup: ENTRY")
         optModel = New CBOptModel()
-        Dim oldApp As Object = Nothing
+        Dim optSetup As Object = Nothing
         Try
             OptTrace("ReadCBOptSetup: before CreateObject(OptSetup)")
-            oldApp = CreateObject("Decisioneering.CB.CBCOMDevKit.OptSetup")
+            optSetup = CreateObject("Decisioneering.CB.CBCOMDevKit.OptSetup")
             OptTrace("ReadCBOptSetup: OptSetup created")
             ' If the primary workbook cannot be set, the collections are still read from whatever
             ' workbook the COM object uses by default.
             Try
-                oldApp.PrimaryWorkbook = excelData.getInputWorkbook().Name
+                optSetup.PrimaryWorkbook = excelData.getInputWorkbook().Name
                 OptTrace("ReadCBOptSetup: PrimaryWorkbook set")
             Catch ex As Exception
                 OptTrace("ReadCBOptSetup: PrimaryWorkbook FAILED: " & ex.Message)
@@ -82,7 +82,7 @@ Partial Public Class CrystalBallUtil
             ' A failure on any one decision ends this loop but not the read. Objectives,
             ' requirements and constraints are still read.
             Try
-                For Each d In oldApp.Decisions
+                For Each d In optSetup.Decisions
                     Dim dec As New CBOptDec()
                     dec.DisplayName = SafeStr(d.DisplayName)
                     dec.DecType = CInt(NDbl(d.DecisionType))
@@ -108,7 +108,7 @@ Partial Public Class CrystalBallUtil
             ' Objectives
             OptTrace("ReadCBOptSetup: reading Objectives collection")
             Try
-                For Each o In oldApp.Objectives
+                For Each o In optSetup.Objectives
                     Dim obj As New CBOptItem()
                     obj.DisplayName = SafeStr(o.DisplayName)
                     obj.ObjType = CInt(NDbl(o.ObjectiveType))
@@ -130,7 +130,7 @@ Partial Public Class CrystalBallUtil
             ' Requirements
             OptTrace("ReadCBOptSetup: reading Requirements collection")
             Try
-                For Each r In oldApp.Requirements
+                For Each r In optSetup.Requirements
                     Dim req As New CBOptItem()
                     req.DisplayName = SafeStr(r.DisplayName)
                     req.Stat = CInt(NDbl(r.Statistic))
@@ -153,7 +153,7 @@ Partial Public Class CrystalBallUtil
             ' Constraints
             OptTrace("ReadCBOptSetup: reading Constraints collection")
             Try
-                For Each c In oldApp.Constraints
+                For Each c In optSetup.Constraints
                     Dim con As New CBOptItem()
                     con.DisplayName = SafeStr(c.DisplayName)
                     con.ConType = CInt(NDbl(c.ConstraintType))
@@ -178,9 +178,9 @@ Partial Public Class CrystalBallUtil
         Finally
             ' The release runs in Finally so the COM reference is freed on every path, and a
             ' failing release is ignored.
-            If oldApp IsNot Nothing Then
+            If optSetup IsNot Nothing Then
                 Try
-                    Marshal.ReleaseComObject(oldApp)
+                    Marshal.ReleaseComObject(optSetup)
                 Catch
                 End Try
             End If
