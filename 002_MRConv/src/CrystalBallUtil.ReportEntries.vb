@@ -106,7 +106,7 @@ Partial Public Class CrystalBallUtil
     '- Detects the decision variable step
     '
     '*******************************************
-    Public Sub detectDevarStepsize(ByVal map As StringMap, ByVal decvarMap As StringMap, ByVal referenceMap As StringMap)
+    Public Sub detectDecvarStepsize(ByVal map As StringMap, ByVal decvarMap As StringMap, ByVal referenceMap As StringMap)
 
         Dim tempCB, Y, low, oldFormat As String
 

@@ -132,7 +132,7 @@ Partial Public Class CrystalBallUtil
                             detectDecvarName(map, decvarMap)
                             detectDecvarBounds(map, decvarMap, boundsMap)
                             detectDecvarType(map, decvarMap)
-                            detectDevarStepsize(map, decvarMap, boundsMap)
+                            detectDecvarStepsize(map, decvarMap, boundsMap)
                             detectCellName(map, decvarMap)
                             createMRdecvar(map, decvarMap, boundsMap)
                         End If

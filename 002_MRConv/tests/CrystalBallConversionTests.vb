@@ -148,12 +148,12 @@ Public Class CrystalBallConversionTests
         map.addElement("reportrow", "12")
         converter.detectDecvarBounds(map, dec, decRefs)
         converter.detectDecvarType(map, dec)
-        converter.detectDevarStepsize(map, dec, decRefs)
+        converter.detectDecvarStepsize(map, dec, decRefs)
         Assert.Equal(New Object() {"1000", Nothing, "B20", "Discrete", "5"}, {dec.findElement("lowBound"), dec.findElement("highBound"), decRefs.findElement("highBound"), dec.findElement("type"), dec.findElement("stepsize")})
         report.Range("B18").Value = "Type: Continuous"
         dec = New StringMap
         converter.detectDecvarType(map, dec)
-        converter.detectDevarStepsize(map, dec, decRefs)
+        converter.detectDecvarStepsize(map, dec, decRefs)
         Assert.Null(dec.findElement("stepsize"))
     End Sub
 
