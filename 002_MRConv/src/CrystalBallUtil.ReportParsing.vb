@@ -150,8 +150,8 @@ Partial Public Class CrystalBallUtil
     Public Sub parseCorrelation(ByVal map As StringMap, ByVal assumptionMap As StringMap, ByVal correlationMap As ThirdStringMap)
         Dim sheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim range As Microsoft.Office.Interop.Excel.Range
-        Dim tempstring As String
-        Dim tempstring2 As String
+        Dim correlatedCell As String
+        Dim coefficient As String
 
         Dim iswithincorrelationmessage As Boolean
 
@@ -174,32 +174,32 @@ Partial Public Class CrystalBallUtil
 
             If (iswithincorrelationmessage = True) Then
                 If (range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString <> "") Then
-                    tempstring = removeBrackets(extractLastWord(range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString))
+                    correlatedCell = removeBrackets(extractLastWord(range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString))
 
                     ' Unqualified references get the current worksheet name, and qualified ones their
                     ' sheet in quotes, so keys have the same "='sheet'!cell" form as the row key built
                     ' below and line up in the matrix.
-                    If InStr(tempstring, "!") = 0 Then
-                        tempstring = "='" & map.findElement("wsname").ToString & "'!" & tempstring
+                    If InStr(correlatedCell, "!") = 0 Then
+                        correlatedCell = "='" & map.findElement("wsname").ToString & "'!" & correlatedCell
                     Else
-                        tempstring = "='" & Left(tempstring, InStrRev(tempstring, "!") - 1).Trim("'"c) & "'" & Mid(tempstring, InStrRev(tempstring, "!"))
+                        correlatedCell = "='" & Left(correlatedCell, InStrRev(correlatedCell, "!") - 1).Trim("'"c) & "'" & Mid(correlatedCell, InStrRev(correlatedCell, "!"))
                     End If
 
-                    tempstring2 = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 8).Formula.ToString
+                    coefficient = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 8).Formula.ToString
 
-                    If (tempstring2 <> "") Then
-                        tempstring2 = removeBrackets(tempstring2)
-                        If InStr(tempstring2, "!") = 0 Then
+                    If (coefficient <> "") Then
+                        coefficient = removeBrackets(coefficient)
+                        If InStr(coefficient, "!") = 0 Then
                             ' Leading "=" signs are removed first because the sheet prefix already
                             ' starts with one.
-                            chopSymbol(tempstring2, "=")
-                            tempstring2 = "='" & map.findElement("wsname").ToString & "'!" & tempstring2
+                            chopSymbol(coefficient, "=")
+                            coefficient = "='" & map.findElement("wsname").ToString & "'!" & coefficient
                         End If
                     Else
-                        tempstring2 = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 7).Formula.ToString
+                        coefficient = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 7).Formula.ToString
                     End If
 
-                    correlationMap.addElement("='" & map.findElement("wsname").ToString & "'!" & assumptionMap.findElement("cell").ToString, tempstring, tempstring2)
+                    correlationMap.addElement("='" & map.findElement("wsname").ToString & "'!" & assumptionMap.findElement("cell").ToString, correlatedCell, coefficient)
                 Else
                     iswithincorrelationmessage = False
                 End If
