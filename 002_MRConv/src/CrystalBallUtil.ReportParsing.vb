@@ -263,12 +263,12 @@ Partial Public Class CrystalBallUtil
         Dim j As Integer
         Dim col As Integer
         Dim row As Integer
-        Dim temparray As StringMap
+        Dim matrixKeys As StringMap
 
 
         col = 0
         row = 0
-        temparray = New StringMap
+        matrixKeys = New StringMap
 
         sheet = excelData.getCorrelationSheet
 
@@ -277,26 +277,24 @@ Partial Public Class CrystalBallUtil
         ' Only distinct first keys become matrix labels: across row 1 from B1 and down column A
         ' from A2. The matrix then fills B2 onward, n by n.
         For i = 1 To size
-            If temparray.contains(correlationMap.getFirstKey(i)) = False Then
+            If matrixKeys.contains(correlationMap.getFirstKey(i)) = False Then
                 sheet.Range("B1").Offset(0, col).Value = correlationMap.getFirstKey(i)
                 sheet.Range("A2").Offset(col, 0).Value = correlationMap.getFirstKey(i)
 
-                temparray.addElement(correlationMap.getFirstKey(i), "")
+                matrixKeys.addElement(correlationMap.getFirstKey(i), "")
                 col = col + 1
             End If
         Next
 
-        Dim temparraysize As Integer = temparray.getSize()
+        Dim keyCount As Integer = matrixKeys.getSize()
 
         col = 1
-        While col <= temparraysize
-            Dim temparraysize2 As Integer = temparray.getSize()
-
+        While col <= keyCount
             row = 1
-            While row <= temparraysize2
+            While row <= keyCount
                 ' Pairs with no recorded coefficient are written as 0.
-                If Not IsNothing(correlationMap.findElement(temparray.getKey(col), temparray.getKey(row))) Then
-                    sheet.Range("A1").Offset(col, row).Value = correlationMap.findElement(temparray.getKey(col), temparray.getKey(row))
+                If Not IsNothing(correlationMap.findElement(matrixKeys.getKey(col), matrixKeys.getKey(row))) Then
+                    sheet.Range("A1").Offset(col, row).Value = correlationMap.findElement(matrixKeys.getKey(col), matrixKeys.getKey(row))
                 Else
                     sheet.Range("A1").Offset(col, row).Value = 0
                 End If
@@ -305,14 +303,11 @@ Partial Public Class CrystalBallUtil
             col = col + 1
         End While
 
-        Dim temparraysize3 As Integer = temparray.getSize
-
         ' The diagonal is set to 1 after the fill, overwriting any value from the map.
         col = 1
-        While col <= temparraysize3
-            Dim temparraysize4 As Integer = temparray.getSize
+        While col <= keyCount
             row = 1
-            While row <= temparraysize4
+            While row <= keyCount
                 If (col = row) Then
                     sheet.Range("A1").Offset(col, row).Value = 1
                 End If
@@ -322,24 +317,24 @@ Partial Public Class CrystalBallUtil
         End While
 
 
-        size = temparray.getSize
+        size = matrixKeys.getSize
         ' The validated matrix goes in rows n+5 to 2n+4, columns B onward. For n = 3, the input is
         ' B2:D4 and the output is B8:D10.
-        range2 = sheet.Range(sheet.Range("A1").Offset(temparray.getSize + 4, 1), sheet.Range("A1").Offset(2 * temparray.getSize + 3, temparray.getSize))
+        range2 = sheet.Range(sheet.Range("A1").Offset(matrixKeys.getSize + 4, 1), sheet.Range("A1").Offset(2 * matrixKeys.getSize + 3, matrixKeys.getSize))
         range2.Select()
         ' prefixname is placed in front of the worksheet function names, so it must be set before
         ' this runs.
         range2.FormulaArray = "=" & prefixname & "validcorrmat(" & sheet.Range(sheet.Range("B2"), sheet.Range("B2").Offset(size - 1, size - 1)).Address(ReferenceStyle:=Microsoft.Office.Interop.Excel.XlReferenceStyle.xlA1) & ")"
 
-        range = sheet.Range(sheet.Range("A1").Offset(temparray.getSize + 4, 1), sheet.Range("A1").Offset(2 * temparray.getSize + 3, temparray.getSize))
+        range = sheet.Range(sheet.Range("A1").Offset(matrixKeys.getSize + 4, 1), sheet.Range("A1").Offset(2 * matrixKeys.getSize + 3, matrixKeys.getSize))
 
         ' The copula array sits in row n+3, columns A to the nth column, and reads the validated
         ' matrix. For n = 3 this is A6:C6, with rows 5 and 7 left empty.
-        range3 = sheet.Range(sheet.Range("A1").Offset(size + 2, 0), sheet.Range("A1").Offset((size + 2), temparray.getSize - 1))
+        range3 = sheet.Range(sheet.Range("A1").Offset(size + 2, 0), sheet.Range("A1").Offset((size + 2), matrixKeys.getSize - 1))
         range3.Select()
         range3.FormulaArray = "=" & prefixname & "CopulaMultiNormal(" & range.Address(ReferenceStyle:=Microsoft.Office.Interop.Excel.XlReferenceStyle.xlA1) & ")"
 
-        correlationPositions = temparray
+        correlationPositions = matrixKeys
     End Sub
 
     Public Sub removeContSections()
