@@ -17,7 +17,7 @@ Partial Public Class CrystalBallUtil
 
 
         dvariablename = ""
-        Dim isforeedit As Boolean = False
+        Dim wrapInParentheses As Boolean = False
 
 
         Dim distname As String
@@ -438,7 +438,7 @@ Partial Public Class CrystalBallUtil
                         addArgument(dvariablename, args, arg)
 
                         ' The SimMax call is closed before "-SimMin(" is appended, so the result
-                        ' reads as SimMax(range)-SimMin(range). isforeedit then wraps it in
+                        ' reads as SimMax(range)-SimMin(range). wrapInParentheses has it wrapped in
                         ' parentheses at the end.
                         cleanupFormula(dvariablename)
                         dvariablename = dvariablename & "-" & prefixname & "SimMin("
@@ -447,7 +447,7 @@ Partial Public Class CrystalBallUtil
                         arg = stringmap.findElement("range").ToString
                         addArgument(dvariablename, args, arg)
                         ' This flag only takes effect when no shift is set.
-                        isforeedit = True
+                        wrapInParentheses = True
 
 
                     Case "50" 'six sigma Cp
@@ -734,7 +734,7 @@ Partial Public Class CrystalBallUtil
         If (shift IsNot Nothing) Then
             dvariablename = "(" & dvariablename & "-" & CStr(shift) & ")"
         Else
-            If (isforeedit) Then
+            If (wrapInParentheses) Then
                 dvariablename = "(" & dvariablename & ")"
             End If
         End If
