@@ -13,7 +13,7 @@ Partial Public Class CrystalBallUtil
     ''' recorded with its value in argumentMap or its custom reference in referenceMap, and
     ''' arguments is rebuilt.
     ''' </summary>
-    Public Sub parseAssumptionArguments(ByVal map As StringMap, ByVal AsmName As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal ConvCell As Object)
+    Public Sub parseAssumptionArguments(ByVal map As StringMap, ByVal distType As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal ConvCell As Object)
         Dim address As String
         Dim sref As String
         Dim currency As String
@@ -41,8 +41,8 @@ Partial Public Class CrystalBallUtil
         ' the address in C13, the value in E13 and a custom reference in G13.
         argrowoffset = 2
         'For cases where activesheet.cell(cellname) and activesheet.cell(cellname+1) have been used for modelriskitem and modelriskstring 
-        If address = "" And rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 3, 1).Text.ToString().IndexOf(AsmName) >= 0 Then
-            ' When the assumption name sits in column B of the row after the first argument row,
+        If address = "" And rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 3, 1).Text.ToString().IndexOf(distType) >= 0 Then
+            ' When the distribution type sits in column B of the row after the first argument row,
             ' the arguments start two rows later (address C15 for reportrow 10). argrowoffset
             ' keeps that shift for every following row.
             address = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 4, 2).Text.ToString()
