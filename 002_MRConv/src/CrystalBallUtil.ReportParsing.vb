@@ -32,7 +32,7 @@ Partial Public Class CrystalBallUtil
     Public Function parsereport() As Boolean
         Dim correlationMap As ThirdStringMap
 
-        Dim reportmap As New StringMap
+        Dim correlationPositions As New StringMap
         Dim map As StringMap
         Dim assumptionMap As StringMap
         Dim decvarMap As StringMap
@@ -77,7 +77,7 @@ Partial Public Class CrystalBallUtil
 
         'CREATE Copula function and Correlation Matrix
         If correlationMap.getSize > 0 Then
-            createcorrelationdata(correlationMap, reportmap)
+            createcorrelationdata(correlationMap, correlationPositions)
         End If
 
         'PARSE REPORT
@@ -121,7 +121,7 @@ Partial Public Class CrystalBallUtil
                             detectCellName(map, assumptionMap)
                             parseAssumptionArguments(map, distType, boundsMap, distributionMap, assumptionMap.findElement("cell").ToString)
                             parseCorrelation(map, assumptionMap, correlationMap)
-                            createMRdistribution(map, assumptionMap, boundsMap, distributionMap, reportmap)
+                            createMRdistribution(map, assumptionMap, boundsMap, distributionMap, correlationPositions)
                         End If
                     Case "assumption_c"
                     Case "decvar"
