@@ -108,7 +108,7 @@ Partial Public Class CrystalBallUtil
     '*******************************************
     Public Sub detectDecvarStepsize(ByVal map As StringMap, ByVal decvarMap As StringMap, ByVal referenceMap As StringMap)
 
-        Dim tempCB, Y, low, oldFormat As String
+        Dim tempCB, stepText, stepRef, oldFormat As String
 
         Dim xlSheet As Microsoft.Office.Interop.Excel.Worksheet
 
@@ -124,26 +124,26 @@ Partial Public Class CrystalBallUtil
         ' Row reportrow + 7 holds the step. A cell reference in column G takes precedence over the
         ' number in column E.
         If topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 6).Text.ToString() <> "" Then
-            low = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 6).Text.ToString()
-            chopSymbol(low, "=")
+            stepRef = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 6).Text.ToString()
+            chopSymbol(stepRef, "=")
             ' A referenced step goes into referenceMap, a literal one into decvarMap, both under
             ' "stepsize", so readers must check both maps.
-            referenceMap.addElement("stepsize", low)
+            referenceMap.addElement("stepsize", stepRef)
         Else
             oldFormat = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).NumberFormat
             ' Text returns the displayed value. Switching to the locale's General format for one
             ' read gives the plain number instead of a rounded or currency display. The old format
             ' is restored right after, so the model sheet keeps its look.
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            Y = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).Text.ToString()
+            stepText = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).Text.ToString()
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).NumberFormat = oldFormat
             ' A leading "$" is cut off, e.g. "$25" becomes "25". Every occurrence of qw is then
             ' removed.
-            If startsWith(Y, "$") Then
-                Y = Mid(Y, 2, Len(Y) - 1)
+            If startsWith(stepText, "$") Then
+                stepText = Mid(stepText, 2, Len(stepText) - 1)
             End If
-            Y = Replace(Y, qw, "")
-            decvarMap.addElement("stepsize", Y)
+            stepText = Replace(stepText, qw, "")
+            decvarMap.addElement("stepsize", stepText)
         End If
 
     End Sub
@@ -178,7 +178,7 @@ Partial Public Class CrystalBallUtil
     '*******************************************
     Public Sub detectDecvarBounds(ByVal map As StringMap, ByVal decvarMap As StringMap, ByVal referenceMap As StringMap)
 
-        Dim Y, low, upper, result, tempFormat As String
+        Dim boundText, low, upper, result, tempFormat As String
         Dim xlSheet As Microsoft.Office.Interop.Excel.Worksheet
 
         xlSheet = Me.excelData.getConversionReportSheet()
@@ -202,16 +202,16 @@ Partial Public Class CrystalBallUtil
             ' Same General-format read and restore as for the step size.
             tempFormat = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 2, 4).NumberFormat
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 2, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            Y = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 2, 4).Text.ToString()
+            boundText = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 2, 4).Text.ToString()
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 2, 4).NumberFormat = tempFormat
-            If startsWith(Y, "$") Then
-                Y = Mid(Y, 2)
+            If startsWith(boundText, "$") Then
+                boundText = Mid(boundText, 2)
             End If
-            Y = Replace(Y, qw, "")
+            boundText = Replace(boundText, qw, "")
             ' A value that is still not numeric after stripping is dropped, so "lowBound" may be
             ' missing from both maps.
-            If IsNumeric(Y) Then
-                decvarMap.addElement("lowBound", Y)
+            If IsNumeric(boundText) Then
+                decvarMap.addElement("lowBound", boundText)
             End If
 
         End If
@@ -227,14 +227,14 @@ Partial Public Class CrystalBallUtil
             result = ""
             tempFormat = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 3, 4).NumberFormat
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 3, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            Y = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 3, 4).Text.ToString()
+            boundText = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 3, 4).Text.ToString()
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 3, 4).NumberFormat = tempFormat
-            If startsWith(Y, "$") Then
-                Y = Mid(Y, 2, Len(Y) - 1)
+            If startsWith(boundText, "$") Then
+                boundText = Mid(boundText, 2, Len(boundText) - 1)
             End If
-            Y = Replace(Y, qw, "")
-            If IsNumeric(Y) Then
-                decvarMap.addElement("highBound", Y)
+            boundText = Replace(boundText, qw, "")
+            If IsNumeric(boundText) Then
+                decvarMap.addElement("highBound", boundText)
             End If
 
         End If
