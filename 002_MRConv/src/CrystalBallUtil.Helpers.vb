@@ -16,7 +16,7 @@ Partial Public Class CrystalBallUtil
     Public Sub parseAssumptionArguments(ByVal map As StringMap, ByVal distType As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal ConvCell As Object)
         Dim address As String
         Dim sref As String
-        Dim currency As String
+        Dim argValue As String
         Dim cformat As Object
         Dim argrowoffset As Integer
 
@@ -79,21 +79,21 @@ Partial Public Class CrystalBallUtil
             ' The old format is restored right after, leaving the report sheet as it was.
             cformat = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            currency = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
+            argValue = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = cformat
 
             'Remove currency symbol if present and when ensuring that it isnt a continuous number
-            If Not IsNumeric(currency) And IsNumeric(Mid(currency, 2)) = True Then
-                currency = Mid(currency, 2)
+            If Not IsNumeric(argValue) And IsNumeric(Mid(argValue, 2)) = True Then
+                argValue = Mid(argValue, 2)
             End If
-            If startsWith(currency, "$") Then
-                currency = Mid(currency, 2)
+            If startsWith(argValue, "$") Then
+                argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            currency = Replace(currency, qw, "")
-            argumentMap.addElement(address, currency)
+            argValue = Replace(argValue, qw, "")
+            argumentMap.addElement(address, argValue)
 AddArgExit:
-            arguments = arguments & qw & currency
+            arguments = arguments & qw & argValue
 
         End If
 
@@ -131,23 +131,23 @@ AddRefExit:
             sref = ""
             cformat = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            currency = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
+            argValue = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = cformat
 
             'Remove currency symbol if present and when ensuring that it isnt a continuous number
-            If Not IsNumeric(currency) And IsNumeric(Mid(currency, 2)) = True Then
-                currency = Mid(currency, 2)
+            If Not IsNumeric(argValue) And IsNumeric(Mid(argValue, 2)) = True Then
+                argValue = Mid(argValue, 2)
             End If
-            If startsWith(currency, "$") Then
-                currency = Mid(currency, 2)
+            If startsWith(argValue, "$") Then
+                argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            currency = Replace(currency, qw, "")
+            argValue = Replace(argValue, qw, "")
 AddArgExit2:
             If address <> "" Then
                 If sref = "" Then
-                    argumentMap.addElement(address, currency)
-                    arguments = arguments & qw & currency
+                    argumentMap.addElement(address, argValue)
+                    arguments = arguments & qw & argValue
                 Else
                     referenceMap.addElement(address, sref)
                     arguments = arguments & qw & sref
