@@ -13,10 +13,10 @@ Partial Public Class CrystalBallUtil
     ''' recorded with its value in argumentMap or its custom reference in referenceMap, and
     ''' arguments is rebuilt.
     ''' </summary>
-    Public Sub parseAssumptionArguments(ByVal map As StringMap, ByVal AsmName As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal ConvCell As Object)
+    Public Sub parseAssumptionArguments(ByVal map As StringMap, ByVal distType As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal ConvCell As Object)
         Dim address As String
         Dim sref As String
-        Dim currency As String
+        Dim argValue As String
         Dim cformat As Object
         Dim argrowoffset As Integer
 
@@ -41,8 +41,8 @@ Partial Public Class CrystalBallUtil
         ' the address in C13, the value in E13 and a custom reference in G13.
         argrowoffset = 2
         'For cases where activesheet.cell(cellname) and activesheet.cell(cellname+1) have been used for modelriskitem and modelriskstring 
-        If address = "" And rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 3, 1).Text.ToString().IndexOf(AsmName) >= 0 Then
-            ' When the assumption name sits in column B of the row after the first argument row,
+        If address = "" And rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 3, 1).Text.ToString().IndexOf(distType) >= 0 Then
+            ' When the distribution type sits in column B of the row after the first argument row,
             ' the arguments start two rows later (address C15 for reportrow 10). argrowoffset
             ' keeps that shift for every following row.
             address = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + 4, 2).Text.ToString()
@@ -79,21 +79,21 @@ Partial Public Class CrystalBallUtil
             ' The old format is restored right after, leaving the report sheet as it was.
             cformat = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            currency = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
+            argValue = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = cformat
 
             'Remove currency symbol if present and when ensuring that it isnt a continuous number
-            If Not IsNumeric(currency) And IsNumeric(Mid(currency, 2)) = True Then
-                currency = Mid(currency, 2)
+            If Not IsNumeric(argValue) And IsNumeric(Mid(argValue, 2)) = True Then
+                argValue = Mid(argValue, 2)
             End If
-            If startsWith(currency, "$") Then
-                currency = Mid(currency, 2)
+            If startsWith(argValue, "$") Then
+                argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            currency = Replace(currency, qw, "")
-            argumentMap.addElement(address, currency)
+            argValue = Replace(argValue, qw, "")
+            argumentMap.addElement(address, argValue)
 AddArgExit:
-            arguments = arguments & qw & currency
+            arguments = arguments & qw & argValue
 
         End If
 
@@ -131,23 +131,23 @@ AddRefExit:
             sref = ""
             cformat = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
-            currency = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
+            argValue = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).Text.ToString()
             rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 4).NumberFormat = cformat
 
             'Remove currency symbol if present and when ensuring that it isnt a continuous number
-            If Not IsNumeric(currency) And IsNumeric(Mid(currency, 2)) = True Then
-                currency = Mid(currency, 2)
+            If Not IsNumeric(argValue) And IsNumeric(Mid(argValue, 2)) = True Then
+                argValue = Mid(argValue, 2)
             End If
-            If startsWith(currency, "$") Then
-                currency = Mid(currency, 2)
+            If startsWith(argValue, "$") Then
+                argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            currency = Replace(currency, qw, "")
+            argValue = Replace(argValue, qw, "")
 AddArgExit2:
             If address <> "" Then
                 If sref = "" Then
-                    argumentMap.addElement(address, currency)
-                    arguments = arguments & qw & currency
+                    argumentMap.addElement(address, argValue)
+                    arguments = arguments & qw & argValue
                 Else
                     referenceMap.addElement(address, sref)
                     arguments = arguments & qw & sref

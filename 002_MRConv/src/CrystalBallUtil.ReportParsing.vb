@@ -32,7 +32,7 @@ Partial Public Class CrystalBallUtil
     Public Function parsereport() As Boolean
         Dim correlationMap As ThirdStringMap
 
-        Dim reportmap As New StringMap
+        Dim correlationPositions As New StringMap
         Dim map As StringMap
         Dim assumptionMap As StringMap
         Dim decvarMap As StringMap
@@ -77,7 +77,7 @@ Partial Public Class CrystalBallUtil
 
         'CREATE Copula function and Correlation Matrix
         If correlationMap.getSize > 0 Then
-            createcorrelationdata(correlationMap, reportmap)
+            createcorrelationdata(correlationMap, correlationPositions)
         End If
 
         'PARSE REPORT
@@ -121,7 +121,7 @@ Partial Public Class CrystalBallUtil
                             detectCellName(map, assumptionMap)
                             parseAssumptionArguments(map, distType, boundsMap, distributionMap, assumptionMap.findElement("cell").ToString)
                             parseCorrelation(map, assumptionMap, correlationMap)
-                            createMRdistribution(map, assumptionMap, boundsMap, distributionMap, reportmap)
+                            createMRdistribution(map, assumptionMap, boundsMap, distributionMap, correlationPositions)
                         End If
                     Case "assumption_c"
                     Case "decvar"
@@ -132,7 +132,7 @@ Partial Public Class CrystalBallUtil
                             detectDecvarName(map, decvarMap)
                             detectDecvarBounds(map, decvarMap, boundsMap)
                             detectDecvarType(map, decvarMap)
-                            detectDevarStepsize(map, decvarMap, boundsMap)
+                            detectDecvarStepsize(map, decvarMap, boundsMap)
                             detectCellName(map, decvarMap)
                             createMRdecvar(map, decvarMap, boundsMap)
                         End If
@@ -150,8 +150,8 @@ Partial Public Class CrystalBallUtil
     Public Sub parseCorrelation(ByVal map As StringMap, ByVal assumptionMap As StringMap, ByVal correlationMap As ThirdStringMap)
         Dim sheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim range As Microsoft.Office.Interop.Excel.Range
-        Dim tempstring As String
-        Dim tempstring2 As String
+        Dim correlatedCell As String
+        Dim coefficient As String
 
         Dim iswithincorrelationmessage As Boolean
 
@@ -174,32 +174,32 @@ Partial Public Class CrystalBallUtil
 
             If (iswithincorrelationmessage = True) Then
                 If (range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString <> "") Then
-                    tempstring = removeBrackets(extractLastWord(range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString))
+                    correlatedCell = removeBrackets(extractLastWord(range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 2).Text.ToString))
 
                     ' Unqualified references get the current worksheet name, and qualified ones their
                     ' sheet in quotes, so keys have the same "='sheet'!cell" form as the row key built
                     ' below and line up in the matrix.
-                    If InStr(tempstring, "!") = 0 Then
-                        tempstring = "='" & map.findElement("wsname").ToString & "'!" & tempstring
+                    If InStr(correlatedCell, "!") = 0 Then
+                        correlatedCell = "='" & map.findElement("wsname").ToString & "'!" & correlatedCell
                     Else
-                        tempstring = "='" & Left(tempstring, InStrRev(tempstring, "!") - 1).Trim("'"c) & "'" & Mid(tempstring, InStrRev(tempstring, "!"))
+                        correlatedCell = "='" & Left(correlatedCell, InStrRev(correlatedCell, "!") - 1).Trim("'"c) & "'" & Mid(correlatedCell, InStrRev(correlatedCell, "!"))
                     End If
 
-                    tempstring2 = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 8).Formula.ToString
+                    coefficient = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 8).Formula.ToString
 
-                    If (tempstring2 <> "") Then
-                        tempstring2 = removeBrackets(tempstring2)
-                        If InStr(tempstring2, "!") = 0 Then
+                    If (coefficient <> "") Then
+                        coefficient = removeBrackets(coefficient)
+                        If InStr(coefficient, "!") = 0 Then
                             ' Leading "=" signs are removed first because the sheet prefix already
                             ' starts with one.
-                            chopSymbol(tempstring2, "=")
-                            tempstring2 = "='" & map.findElement("wsname").ToString & "'!" & tempstring2
+                            chopSymbol(coefficient, "=")
+                            coefficient = "='" & map.findElement("wsname").ToString & "'!" & coefficient
                         End If
                     Else
-                        tempstring2 = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 7).Formula.ToString
+                        coefficient = range.Offset(Convert.ToInt32(map.findElement("reportrow")) + 1, 7).Formula.ToString
                     End If
 
-                    correlationMap.addElement("='" & map.findElement("wsname").ToString & "'!" & assumptionMap.findElement("cell").ToString, tempstring, tempstring2)
+                    correlationMap.addElement("='" & map.findElement("wsname").ToString & "'!" & assumptionMap.findElement("cell").ToString, correlatedCell, coefficient)
                 Else
                     iswithincorrelationmessage = False
                 End If
@@ -263,12 +263,12 @@ Partial Public Class CrystalBallUtil
         Dim j As Integer
         Dim col As Integer
         Dim row As Integer
-        Dim temparray As StringMap
+        Dim matrixKeys As StringMap
 
 
         col = 0
         row = 0
-        temparray = New StringMap
+        matrixKeys = New StringMap
 
         sheet = excelData.getCorrelationSheet
 
@@ -277,26 +277,24 @@ Partial Public Class CrystalBallUtil
         ' Only distinct first keys become matrix labels: across row 1 from B1 and down column A
         ' from A2. The matrix then fills B2 onward, n by n.
         For i = 1 To size
-            If temparray.contains(correlationMap.getFirstKey(i)) = False Then
+            If matrixKeys.contains(correlationMap.getFirstKey(i)) = False Then
                 sheet.Range("B1").Offset(0, col).Value = correlationMap.getFirstKey(i)
                 sheet.Range("A2").Offset(col, 0).Value = correlationMap.getFirstKey(i)
 
-                temparray.addElement(correlationMap.getFirstKey(i), "")
+                matrixKeys.addElement(correlationMap.getFirstKey(i), "")
                 col = col + 1
             End If
         Next
 
-        Dim temparraysize As Integer = temparray.getSize()
+        Dim keyCount As Integer = matrixKeys.getSize()
 
         col = 1
-        While col <= temparraysize
-            Dim temparraysize2 As Integer = temparray.getSize()
-
+        While col <= keyCount
             row = 1
-            While row <= temparraysize2
+            While row <= keyCount
                 ' Pairs with no recorded coefficient are written as 0.
-                If Not IsNothing(correlationMap.findElement(temparray.getKey(col), temparray.getKey(row))) Then
-                    sheet.Range("A1").Offset(col, row).Value = correlationMap.findElement(temparray.getKey(col), temparray.getKey(row))
+                If Not IsNothing(correlationMap.findElement(matrixKeys.getKey(col), matrixKeys.getKey(row))) Then
+                    sheet.Range("A1").Offset(col, row).Value = correlationMap.findElement(matrixKeys.getKey(col), matrixKeys.getKey(row))
                 Else
                     sheet.Range("A1").Offset(col, row).Value = 0
                 End If
@@ -305,14 +303,11 @@ Partial Public Class CrystalBallUtil
             col = col + 1
         End While
 
-        Dim temparraysize3 As Integer = temparray.getSize
-
         ' The diagonal is set to 1 after the fill, overwriting any value from the map.
         col = 1
-        While col <= temparraysize3
-            Dim temparraysize4 As Integer = temparray.getSize
+        While col <= keyCount
             row = 1
-            While row <= temparraysize4
+            While row <= keyCount
                 If (col = row) Then
                     sheet.Range("A1").Offset(col, row).Value = 1
                 End If
@@ -322,24 +317,24 @@ Partial Public Class CrystalBallUtil
         End While
 
 
-        size = temparray.getSize
+        size = matrixKeys.getSize
         ' The validated matrix goes in rows n+5 to 2n+4, columns B onward. For n = 3, the input is
         ' B2:D4 and the output is B8:D10.
-        range2 = sheet.Range(sheet.Range("A1").Offset(temparray.getSize + 4, 1), sheet.Range("A1").Offset(2 * temparray.getSize + 3, temparray.getSize))
+        range2 = sheet.Range(sheet.Range("A1").Offset(matrixKeys.getSize + 4, 1), sheet.Range("A1").Offset(2 * matrixKeys.getSize + 3, matrixKeys.getSize))
         range2.Select()
         ' prefixname is placed in front of the worksheet function names, so it must be set before
         ' this runs.
         range2.FormulaArray = "=" & prefixname & "validcorrmat(" & sheet.Range(sheet.Range("B2"), sheet.Range("B2").Offset(size - 1, size - 1)).Address(ReferenceStyle:=Microsoft.Office.Interop.Excel.XlReferenceStyle.xlA1) & ")"
 
-        range = sheet.Range(sheet.Range("A1").Offset(temparray.getSize + 4, 1), sheet.Range("A1").Offset(2 * temparray.getSize + 3, temparray.getSize))
+        range = sheet.Range(sheet.Range("A1").Offset(matrixKeys.getSize + 4, 1), sheet.Range("A1").Offset(2 * matrixKeys.getSize + 3, matrixKeys.getSize))
 
         ' The copula array sits in row n+3, columns A to the nth column, and reads the validated
         ' matrix. For n = 3 this is A6:C6, with rows 5 and 7 left empty.
-        range3 = sheet.Range(sheet.Range("A1").Offset(size + 2, 0), sheet.Range("A1").Offset((size + 2), temparray.getSize - 1))
+        range3 = sheet.Range(sheet.Range("A1").Offset(size + 2, 0), sheet.Range("A1").Offset((size + 2), matrixKeys.getSize - 1))
         range3.Select()
         range3.FormulaArray = "=" & prefixname & "CopulaMultiNormal(" & range.Address(ReferenceStyle:=Microsoft.Office.Interop.Excel.XlReferenceStyle.xlA1) & ")"
 
-        correlationPositions = temparray
+        correlationPositions = matrixKeys
     End Sub
 
     Public Sub removeContSections()
