@@ -689,10 +689,10 @@ Partial Public Class AtRiskUtil
         range = tws.Range("A1")
       End If
       Dim ran As Excel.Range = range
-      range = tws.Range(ran, range.Offset(0, CType(ind2, Int32)))
+      range = tws.Range(ran, range.Offset(0, ind2))
       ' The row is written only while it does not already hold the multivariate copula, so later
       ' variables of the same matrix reuse it.
-      If CType(range, Excel.Range).FormulaArray.IndexOf(prefixname & "CopulaMultiNormal") = -1 Then
+      If range.FormulaArray.IndexOf(prefixname & "CopulaMultiNormal") = -1 Then
         Dim eq As String = stringmap.findElement("corrMat").ToString
         If eq.Length > 0 Then
           Dim c As Char = eq.Chars(0)
@@ -700,7 +700,7 @@ Partial Public Class AtRiskUtil
           ' being written.
           If c = "'" Then eq = "'" & eq
         End If
-        CType(range, Excel.Range).FormulaArray = eq
+        range.FormulaArray = eq
       End If
       ' The variable's cell is on the same row at column corrIndex. With corrIndex 3 and the row
       ' starting at A5, the cell is C5.
@@ -739,7 +739,7 @@ Partial Public Class AtRiskUtil
         range = tws.Range(ran, range.Offset(0, ind2))
         ' The RiskDepC coefficient is written across the block as an array formula. RiskIndepC has
         ' none, so it leaves the block as its partner wrote it, whichever cell comes first.
-        If Not stringmap.findElement("corrCoeff") Is Nothing Then CType(range, Excel.Range).FormulaArray = stringmap.findElement("corrCoeff")
+        If Not stringmap.findElement("corrCoeff") Is Nothing Then range.FormulaArray = stringmap.findElement("corrCoeff")
 
 
         ' corrIndex is "1" for RiskIndepC and "2" for RiskDepC, which selects column A or B of

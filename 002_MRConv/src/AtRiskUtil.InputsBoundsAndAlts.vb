@@ -9,12 +9,10 @@ Partial Public Class AtRiskUtil
 
         If (map.findElement("inpname") IsNot Nothing) Or (map.findElement("inpunits") IsNot Nothing) Or (map.findElement("inpcollect") IsNot Nothing) Then
             Dim addstring As String
-            Dim temp As String
             Dim tempO As Object
             Dim tempE As Object
             addstring = ""
-            temp = prefixname & "Input"
-            initFormula(addstring, temp)
+            initFormula(addstring, prefixname & "Input")
             tempO = Nothing
             tempE = map.findElement("inpname")
             addOptionalArgument(addstring, tempO, tempE)

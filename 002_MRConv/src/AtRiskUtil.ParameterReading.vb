@@ -10,7 +10,7 @@ Partial Public Class AtRiskUtil
         ' Adds nothing when the argument at position param is absent, so the key is left unset
         ' instead of being added.
         If extractParameter(formula, param) IsNot Nothing Then
-            map.addElement(name, extractParameter(formula.ToString(), param).ToString())
+            map.addElement(name, extractParameter(formula, param).ToString())
         End If
 
     End Sub
@@ -23,7 +23,7 @@ Partial Public Class AtRiskUtil
 
         Dim param As Integer = 1
 
-        Dim parameter As String = extractParameter(formula.ToString(), param).ToString()
+        Dim parameter As String = extractParameter(formula, param).ToString()
         Dim test As String
         Dim number As Integer
 
@@ -39,7 +39,7 @@ Partial Public Class AtRiskUtil
             ' For Dist(10, 20, RiskUnits("kg")) the match is at param 3.
             While (param <= number)
 
-                parameter = extractParameter(formula.ToString(), param).ToString()
+                parameter = extractParameter(formula, param).ToString()
                 test = " "
 
                 chopSymbol(parameter, test)
@@ -50,7 +50,7 @@ Partial Public Class AtRiskUtil
 
                     ' The value stored is the first argument of the RiskUnits call. Return keeps
                     ' only the first match, so any later RiskUnits is ignored.
-                    map.addElement("units", extractParameter(parameter.ToString(), 1).ToString())
+                    map.addElement("units", extractParameter(parameter, 1).ToString())
                     Return
 
                 End If
@@ -67,7 +67,7 @@ Partial Public Class AtRiskUtil
 
             While (param <= number)
 
-                parameter = extractParameter(formula.ToString(), param).ToString()
+                parameter = extractParameter(formula, param).ToString()
                 test = " "
 
                 chopSymbol(parameter, test)
@@ -76,7 +76,7 @@ Partial Public Class AtRiskUtil
 
                 If (startsWith(parameter, test)) Then
 
-                    map.addElement("inputunits", extractParameter(parameter.ToString(), 1).ToString())
+                    map.addElement("inputunits", extractParameter(parameter, 1).ToString())
                     Return
 
                 End If
