@@ -355,10 +355,10 @@ Partial Public Class AtRiskUtil
         ws.Cells.Clear()
         ' Chunks go down column E from row 1. They share rows with the anchor block in columns
         ' A to D but never overwrite it.
-        Dim nChunks As Integer = ARWriteJsonChunks(ws, 5, json)
+        Dim nChunks As Integer = ARWriteJsonChunks(ws, AROPT_REPO_SLOT0_COL, json)
 
-        ' Repository anchor block at B1..D4.
-        ARSetTextCell(ws, 1, 1, AROPT_REPO_MARKER)  ' B1 marker
+        ' Repository anchor block at A1..D2.
+        ARSetTextCell(ws, 1, 1, AROPT_REPO_MARKER)  ' A1 marker
         CType(ws.Cells(1, 2), Excel.Range).Value = 0                   ' Current
         CType(ws.Cells(1, 3), Excel.Range).Value = 1                   ' First
         CType(ws.Cells(1, 4), Excel.Range).Value = 1                   ' Last
