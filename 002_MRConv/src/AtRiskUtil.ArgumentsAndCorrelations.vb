@@ -71,7 +71,7 @@ Partial Public Class AtRiskUtil
     End If
   End Function
 
-  Public Sub RemoveAllDoubleQuotasFromEq(ByRef eq As String)
+  Public Sub RemoveAllDoubleQuotesFromEq(ByRef eq As String)
     eq = eq.Trim
     ' At most one quote is removed from each end after trimming. Quotes inside the text stay.
     If eq.Length > 0 AndAlso eq.Chars(0) = """" Then eq = eq.Remove(0, 1)

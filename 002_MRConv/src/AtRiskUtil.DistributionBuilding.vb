@@ -148,9 +148,9 @@ Partial Public Class AtRiskUtil
                 initFormula(formula, "AND")
                 formula += "(" + stringmap.findElement("datasource").ToString + ")" ' first condition
                 Dim basic_eq_left As String = stringmap.findElement("eq1").ToString
-                ' The operator text passes through RemoveAllDoubleQuotasFromEq before it is
+                ' The operator text passes through RemoveAllDoubleQuotesFromEq before it is
                 ' written between the bracketed operands.
-                RemoveAllDoubleQuotasFromEq(basic_eq_left)
+                RemoveAllDoubleQuotesFromEq(basic_eq_left)
                 formula += basic_eq_left
                 formula += "(" + stringmap.findElement("limit1").ToString + ")"
                 ' The second condition is added only when eq2 is non-empty. It reuses the same
@@ -159,7 +159,7 @@ Partial Public Class AtRiskUtil
                     formula += qw
                     formula += "(" + stringmap.findElement("datasource").ToString + ")" ' second condition
                     Dim basic_eq_right As String = stringmap.findElement("eq2").ToString
-                    RemoveAllDoubleQuotasFromEq(basic_eq_right)
+                    RemoveAllDoubleQuotesFromEq(basic_eq_right)
                     formula += basic_eq_right
                     formula += "(" + stringmap.findElement("limit2").ToString + ")"
                 End If
@@ -830,7 +830,7 @@ Partial Public Class AtRiskUtil
                 addArgument(formula, Nothing, stringmap.findElement("location").ToString)
                 addArgument(formula, Nothing, stringmap.findElement("value").ToString)
                 addOptionalArgument(formula, Nothing, stringmap.findElement("simnumber"))
-            Case "dataсorrel"
+            Case "datacorrel"
                 param1var = stringmap.findElement("correltype")
                 If Not IsNothing(param1var) Then
                     If param1var.ToString = "1" Then

@@ -1190,7 +1190,7 @@ Partial Public Class AtRiskUtil
 		' These list checks run after all the named blocks. A name that is also in a list ends
 		' with found = False even if a block above set it True, and the note is added alongside
 		' any type already recorded.
-		If IsLikeOneInList(noStandartDistList, tmpString) Then
+		If IsLikeOneInList(noStandardDistList, tmpString) Then
 			stringmap.addElement("comment", Launcher.GetLocalization.Invoke("Consider using standard distribution parameters"))
 			found = False
 		End If
@@ -1219,7 +1219,7 @@ Partial Public Class AtRiskUtil
 		End If
 
 		If tmpString Like "RiskDataCorrel(*".ToUpper Then
-			stringmap.addElement("type", "dataсorrel")
+			stringmap.addElement("type", "datacorrel")
 			addStringParameter(stringmap, formula, 1, "range1")
 			addStringParameter(stringmap, formula, 2, "range2")
 			addStringParameter(stringmap, formula, 3, "correltype")

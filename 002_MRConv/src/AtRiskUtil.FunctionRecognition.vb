@@ -334,7 +334,7 @@ Partial Public Class AtRiskUtil
         ElseIf s Like "RiskEGARCH11(*".ToUpper Then
             Return True
 
-        ElseIf IsLikeOneInList(noStandartDistList, s) Then
+        ElseIf IsLikeOneInList(noStandardDistList, s) Then
             Return True
         ElseIf IsLikeOneInList(fitFunctionsList, s) Then
             Return True

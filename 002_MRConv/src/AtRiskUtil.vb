@@ -20,7 +20,7 @@ Partial Public Class AtRiskUtil
     Dim correlation_row As Integer
     Dim copula_row As Integer
 
-    Dim noStandartDistList As List(Of String)
+    Dim noStandardDistList As List(Of String)
     Dim fitFunctionsList As List(Of String)
     Dim projectFunctionsList As List(Of String)
     Dim tsFunctionsList As List(Of String)
@@ -37,7 +37,7 @@ Partial Public Class AtRiskUtil
 
         ' Each entry ends in "(*", so a name matches only when followed directly by "(". For
         ' example, "RiskFit(*" does not match "RiskFitDistribution(".
-        noStandartDistList = New List(Of String)(New String() {
+        noStandardDistList = New List(Of String)(New String() {
           "RiskBetaGeneralAlt(*", "RiskBetaGeneralAltD(*", "RiskBetaSubj(*", "RiskCauchyAlt(*", "RiskCauchyAltD(*", "RiskExponAlt(*", "RiskExtValueAlt(*",
           "RiskExtValueAltD(*", "RiskExtValueMinAlt(*", "RiskExtValueMinAltD(*", "RiskFatigueLifeAlt(*", "RiskFatigueLifeAltD(*", "RiskFrechetAlt(*",
           "RiskFrechetAltD(*", "RiskHypSecantAlt(*", "RiskHypSecantAltD(*", "RiskInvGaussAlt(*", "RiskInvGaussAltD(*", "RiskJohnsonMoments(*", "RiskLaplaceAlt(*",
