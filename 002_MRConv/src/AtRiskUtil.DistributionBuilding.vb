@@ -502,15 +502,15 @@ Partial Public Class AtRiskUtil
                 ' directly.
                 param1var = stringmap.findElement("deduct")
                 param2var = stringmap.findElement("limit")
-                Dim papam1_text As String = ""
-                Dim papam2_text As String = ""
+                Dim deductText As String = ""
+                Dim limitText As String = ""
                 If Not IsNothing(param1var) Then
-                    papam1_text = param1var.ToString
-                    papam1_text = papam1_text.Trim
+                    deductText = param1var.ToString
+                    deductText = deductText.Trim
                 End If
                 If Not IsNothing(param2var) Then
-                    papam2_text = param2var.ToString
-                    papam2_text = papam2_text.Trim
+                    limitText = param2var.ToString
+                    limitText = limitText.Trim
                 End If
 
                 strng = constructMRFunctions(stringmap, 2, correlationmap, copulamap, True)
@@ -520,15 +520,15 @@ Partial Public Class AtRiskUtil
                 ' non-blank after trimming. Deduct 100 with limit 500 adds 0, 500, -(100). Deduct
                 ' alone adds 0, an empty limit, and -(100). Limit alone adds an empty argument,
                 ' then 500, with no third argument.
-                If papam1_text.Length > 0 Or papam2_text.Length > 0 Then
-                    If papam1_text.Length > 0 Then
+                If deductText.Length > 0 Or limitText.Length > 0 Then
+                    If deductText.Length > 0 Then
                         addArgument(formula, Nothing, "0")
                     Else
                         addArgument(formula, Nothing, "")
                     End If
-                    addArgument(formula, Nothing, papam2_text)
-                    If papam1_text.Length > 0 Then
-                        addArgument(formula, Nothing, "-(" + papam1_text + ")")
+                    addArgument(formula, Nothing, limitText)
+                    If deductText.Length > 0 Then
+                        addArgument(formula, Nothing, "-(" + deductText + ")")
                     End If
 
                 End If

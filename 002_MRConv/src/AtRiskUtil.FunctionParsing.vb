@@ -17,11 +17,11 @@ Partial Public Class AtRiskUtil
 		' This reads the leading Risk function of formula into stringmap. After a match, nextPart
 		' holds the converted text and formula loses that component. When nothing matches,
 		' nextPart holds all of formula and formula becomes empty.
-		Dim temp As Boolean
+		Dim hasInputs As Boolean
 		Dim found As Boolean = False
 		Dim isOutput As Boolean = False
 		Dim isCollect As Boolean = False
-		Dim temps As String
+		Dim sixSigma As String
 		nextPart = ""
 
 		' RiskOutput and RiskCollect set isOutput or isCollect, not found. These flags alone are
@@ -33,11 +33,11 @@ Partial Public Class AtRiskUtil
 			addOptionalStringParameter(stringmap, formula, 2, "outputrange")
 			addOptionalStringParameter(stringmap, formula, 3, "outputpos")
 
-			temps = extractParameter(formula, 4).ToString
+			sixSigma = extractParameter(formula, 4).ToString
 			' The fourth RiskOutput argument goes into tempMap under "ss" plus the cell's relative
 			' address, so cell $B$7 gives the key "ssB7". Nothing is stored when the argument is
 			' empty.
-			If temps <> "" Then tempMap.addElement("ss" & r.AddressLocal(False, False), temps)
+			If sixSigma <> "" Then tempMap.addElement("ss" & r.AddressLocal(False, False), sixSigma)
 			addUnits(stringmap, formula, False)
 			isOutput = True
 		End If
@@ -544,15 +544,15 @@ Partial Public Class AtRiskUtil
 		End If
 
 		If tmpString Like "RiskSplice(*".ToUpper Then
-			Dim t1 = extractParameter(formula, 1).ToString
-			Dim t2 = extractParameter(formula, 2).ToString
+			Dim dist1 = extractParameter(formula, 1).ToString
+			Dim dist2 = extractParameter(formula, 2).ToString
 			' Both pieces must pass the severity check. The third argument, point, is not checked.
-			If IsValidCompoundSeverity(t1) And IsValidCompoundSeverity(t2) Then
+			If IsValidCompoundSeverity(dist1) And IsValidCompoundSeverity(dist2) Then
 				stringmap.addElement("type", "splice")
 				addStringParameter(stringmap, formula, 1, "dist1")
 				addStringParameter(stringmap, formula, 2, "dist2")
 				addStringParameter(stringmap, formula, 3, "point")
-				NoteCopiedDistribution(stringmap, t1, t2)
+				NoteCopiedDistribution(stringmap, dist1, dist2)
 				found = True
 			Else
 				stringmap.addElement("comment", Launcher.GetLocalization.Invoke("Not converted: a part of RiskSplice is an expression. Only a distribution, a value or a cell reference can be converted"))
@@ -567,18 +567,18 @@ Partial Public Class AtRiskUtil
 			found = True
 		End If
 		If tmpString Like "RiskMean(*".ToUpper Then
-			Dim llag As String
-			llag = extractParameter(formula, 2).ToString
-			chopSymbol(llag, " ")
+			Dim secondArg As String
+			secondArg = extractParameter(formula, 2).ToString
+			chopSymbol(secondArg, " ")
 			' InStr is 1-based and returns 0 when the text is absent, so any position of
 			' RiskTruncateP within the second argument counts. Its two arguments become the bounds
 			' and simnumber is not read. For example, RiskMean(B5, RiskTruncateP(0.05, 0.95))
 			' stores truncPLower "0.05" and truncPUpper "0.95".
-			If InStr(llag.ToUpper, "RISKTRUNCATEP(") > 0 Then
+			If InStr(secondArg.ToUpper, "RISKTRUNCATEP(") > 0 Then
 				stringmap.addElement("type", "meantruncp")
 				addStringParameter(stringmap, formula, 1, "location")
-				stringmap.addElement("truncPLower", extractParameter(llag, 1).ToString)
-				stringmap.addElement("truncPUpper", extractParameter(llag, 2).ToString)
+				stringmap.addElement("truncPLower", extractParameter(secondArg, 1).ToString)
+				stringmap.addElement("truncPUpper", extractParameter(secondArg, 2).ToString)
 			Else
 				stringmap.addElement("type", "mean")
 				addStringParameter(stringmap, formula, 1, "location")
@@ -1246,7 +1246,7 @@ Partial Public Class AtRiskUtil
 
 		' addInputs runs on both paths, on the emptied formula when nothing matched. Its result is
 		' kept only to decide the addMRInput step below.
-		temp = addInputs(stringmap, formula)
+		hasInputs = addInputs(stringmap, formula)
 		If found = True Or isOutput = True Or isCollect = True Then
 			If Not IsTimeSeriesType(stringmap) Then
 				' addOptionalParameters writes into the same maps that constructMRDistribution
@@ -1257,7 +1257,7 @@ Partial Public Class AtRiskUtil
 			nextPart = constructMRDistribution(stringmap, correlationmap, copulamap, r, tempMap)
 			' addMRInput edits the already constructed nextPart. It runs only when addInputs
 			' returned True and the type is not a time series.
-			If temp = True And Not IsTimeSeriesType(stringmap) Then
+			If hasInputs = True And Not IsTimeSeriesType(stringmap) Then
 				addMRInput(nextPart, stringmap)
 			End If
 			' The text has to be captured before removeNextAtRiskComponent shortens formula,
