@@ -19,7 +19,7 @@ Partial Public Class AtRiskUtil
     End If
   End Function
 
-  Public Function constructMRFunctions(ByRef stringmap As StringMap, num As Int32, ByRef correlationmap As StringMap, ByRef copulamap As CopulaMap, Optional obj As Boolean = True) As String
+  Public Function constructMRFunctions(ByRef stringmap As StringMap, num As Int32, ByRef correlationmap As StringMap, ByRef copulamap As CopulaMap, Optional asObject As Boolean = True) As String
     Dim params As StringMap = New StringMap
     Dim str As String
     If num = 1 Then
@@ -55,7 +55,7 @@ Partial Public Class AtRiskUtil
         res = "=" & str
       End If
 
-      If (obj) Then
+      If (asObject) Then
         ' Adds "Object" before the "(" after each occurrence of prefixname. With prefix P,
         ' "=PNormal(0,1)" becomes "=PNormalObject(0,1)".
         Dim ind As Int32 = res.IndexOf(prefixname)
@@ -126,7 +126,7 @@ Partial Public Class AtRiskUtil
     Dim ind As Int32
     Dim inNameFlag As Boolean = False
     Dim currparam As Int32 = 1
-    Dim ignoreInNameFlag As Boolean = False
+    Dim endOfArguments As Boolean = False
     Dim innerparen As Int32 = 0
     Dim innercurl As Int32 = 0
 
@@ -136,7 +136,7 @@ Partial Public Class AtRiskUtil
       ind = ind + 1
       ' The scan stops once the wanted argument is passed, the text ends, or the outer call's
       ' closing parenthesis is reached.
-      Do While currparam <= param And ind <= Len(formula) And Not ignoreInNameFlag
+      Do While currparam <= param And ind <= Len(formula) And Not endOfArguments
 
         ' Check for a double qoute
         If Mid(formula, ind, 1) = """" Then
@@ -188,7 +188,7 @@ Partial Public Class AtRiskUtil
           ' Depth -1 means the closing parenthesis of the outer call, so the argument list is
           ' finished.
           If innerparen = -1 Then
-            ignoreInNameFlag = True
+            endOfArguments = True
           End If
 
 
@@ -542,21 +542,21 @@ Partial Public Class AtRiskUtil
             Continue For
           End Try
         End If
-        Dim flagNoCorrName As Boolean = True
+        Dim rangeFound As Boolean = True
         If Not flagName And Not IsNumeric(tstr) Then
           Try
             ' The reference is tried on the current sheet first, then at application level for
             ' references that name another sheet.
             range = ws.Range(tstr)
           Catch ex As Exception
-            flagNoCorrName = False
+            rangeFound = False
           End Try
-          If Not flagNoCorrName Then
+          If Not rangeFound Then
             Try
               range = wb.Application.Range(tstr)
-              flagNoCorrName = True
+              rangeFound = True
             Catch ex As Exception
-              flagNoCorrName = False
+              rangeFound = False
             End Try
           End If
           If tstr.IndexOf("!") < 0 Then
@@ -564,21 +564,21 @@ Partial Public Class AtRiskUtil
           End If
         End If
 
-        Dim Dim1 As Integer
-        If flagNoCorrName Then
+        Dim dimension As Integer
+        If rangeFound Then
           Try
             ' The dimension is the square root of the cell count, so a 3x3 range of 9 cells
             ' gives 3. Any failure, including an unresolved range, gives 1.
-            Dim1 = Math.Sqrt(range.Cells.Count)
+            dimension = Math.Sqrt(range.Cells.Count)
           Catch ex As Exception
-            Dim1 = 1
+            dimension = 1
           End Try
         Else
-          Dim1 = 1
+          dimension = 1
         End If
 
 
-        map.addElement(tstr, Dim1)
+        map.addElement(tstr, dimension)
 
         Exit Sub
       End If
