@@ -31,9 +31,8 @@ Partial Public Class AtRiskUtil
             nParams = totalNumberOfParameters(formula)
             For i = 1 To nParams
                 fs = extractParameter(formula, i).ToString
-                ' Remove Equals Sign
-                Dim equalssign As String = " "
-                chopSymbol(fs, equalssign)
+                ' Remove leading spaces
+                chopSymbol(fs, " ")
                 'The procedure continues from here.
                 Dim copula As String = "RiskCopula("
                 If startsWith(fs, copula) Then
@@ -163,7 +162,7 @@ Partial Public Class AtRiskUtil
     End Sub
     
     Public Sub addCopulaIndex(ByRef map As StringMap, ByRef formula As String)
-        Dim fs, expWeight As String
+        Dim fs, copulaIndex As String
         Dim total, i As Integer
         Dim ws As Excel.Worksheet
         fs = extractParameter(formula, i).ToString
@@ -171,20 +170,19 @@ Partial Public Class AtRiskUtil
         total = totalNumberOfParameters(formula)
         For i = 1 To total
             fs = extractParameter(formula, i).ToString
-            ' Remove Equals Sign
-            Dim equalssign As String = " "
-            chopSymbol(fs, equalssign)
+            ' Remove leading spaces
+            chopSymbol(fs, " ")
             'The procedure continues from here.
             Dim copula As String = "RiskCopula("
             If startsWith(fs, copula) Then
                 Dim j As Integer = 2
-                expWeight = extractParameter(fs, j).ToString
-                If Not IsNumeric(expWeight) Then
+                copulaIndex = extractParameter(fs, j).ToString
+                If Not IsNumeric(copulaIndex) Then
                     ' A non-numeric index is read as a cell reference, and that cell's value is
                     ' used.
-                    expWeight = ws(expWeight).Value.ToString
+                    copulaIndex = ws(copulaIndex).Value.ToString
                 End If
-                map.addElement("copulaIndex", expWeight)
+                map.addElement("copulaIndex", copulaIndex)
                 Return
             End If
         Next
@@ -244,18 +242,18 @@ Partial Public Class AtRiskUtil
             ' block that already holds its array formula is never overwritten by later
             ' distributions that share the copula.
             If Not CStr(rng.FormulaArray).IndexOf(prefixname & "Copula") <> -1 Then
-                Dim forforvar As String = copulaRef
-                If forforvar.Length > 0 Then
-                    Dim forforchar2 As Char = forforvar.Chars(0)
+                Dim cellText As String = copulaRef
+                If cellText.Length > 0 Then
+                    Dim firstChar As Char = cellText.Chars(0)
 
                     ' Excel drops one leading apostrophe as a text marker. Adding a second one
                     ' keeps the quoted sheet name, so the cell text still equals the map key that
                     ' CreateCopulas_For_RiskCopula reads back.
-                    If forforchar2 = "'" Then
-                        forforvar = "'" & forforvar
+                    If firstChar = "'" Then
+                        cellText = "'" & cellText
                     End If
                 End If
-                rng.FormulaArray = forforvar
+                rng.FormulaArray = cellText
 
 
             End If
