@@ -235,7 +235,7 @@ Partial Public Class AtRiskUtil
                                  ByRef stringmap As StringMap, ByVal descending As Boolean)
         ' x1 to x3 must be present in the map, since ToString is called on the lookup result
         ' directly.
-        Dim requiredarg As String = stringmap.findElement("x1").ToString()
+        Dim minarg As String = stringmap.findElement("x1").ToString()
         Dim likelyarg As String = stringmap.findElement("x2").ToString()
         Dim maxarg As String = stringmap.findElement("x3").ToString()
 
@@ -247,7 +247,7 @@ Partial Public Class AtRiskUtil
         ' no probabilities.
         If p1 = "min" AndAlso p2 = "mlikely" AndAlso p3 = "max" Then
             initFormula(MRFormula, prefixname & plainName)
-            addArgument(MRFormula, Nothing, requiredarg)
+            addArgument(MRFormula, Nothing, minarg)
             addArgument(MRFormula, Nothing, likelyarg)
             addArgument(MRFormula, Nothing, maxarg)
             Return
@@ -260,7 +260,7 @@ Partial Public Class AtRiskUtil
         ' follow the three values.
         If p2 = "mlikely" Then
             initFormula(MRFormula, prefixname & altName)
-            addArgument(MRFormula, Nothing, requiredarg)
+            addArgument(MRFormula, Nothing, minarg)
             addArgument(MRFormula, Nothing, likelyarg)
             addArgument(MRFormula, Nothing, maxarg)
             addArgument(MRFormula, Nothing, probMinimum)
@@ -271,7 +271,7 @@ Partial Public Class AtRiskUtil
         ' If there is no mode marker, the six-argument form alternates each value with its
         ' probability.
         initFormula(MRFormula, prefixname & altName & "6")
-        addArgument(MRFormula, Nothing, requiredarg)
+        addArgument(MRFormula, Nothing, minarg)
         addArgument(MRFormula, Nothing, probMinimum)
         addArgument(MRFormula, Nothing, likelyarg)
         addArgument(MRFormula, Nothing, altProbability(stringmap.findElement("p2"), descending))
@@ -292,24 +292,24 @@ Partial Public Class AtRiskUtil
     End Sub
 
     Public Sub emitNormalAlt(ByRef MRFormula As String, ByRef stringmap As StringMap, ByVal descending As Boolean)
-        Dim requiredarg As String = stringmap.findElement("x1").ToString()
-        Dim likelyarg As String = stringmap.findElement("x2").ToString()
+        Dim firstarg As String = stringmap.findElement("x1").ToString()
+        Dim secondarg As String = stringmap.findElement("x2").ToString()
 
         Dim p1 As String = normalizeAltMarker(stringmap.findElement("p1"))
         Dim p2 As String = normalizeAltMarker(stringmap.findElement("p2"))
 
         If p1 = "mu" AndAlso p2 = "sigma" Then
             initFormula(MRFormula, prefixname & "Normal")
-            addArgument(MRFormula, Nothing, requiredarg)
-            addArgument(MRFormula, Nothing, likelyarg)
+            addArgument(MRFormula, Nothing, firstarg)
+            addArgument(MRFormula, Nothing, secondarg)
             Return
         End If
 
         ' The parameters were given in reverse, so they are swapped to put the mean first.
         If p1 = "sigma" AndAlso p2 = "mu" Then
             initFormula(MRFormula, prefixname & "Normal")
-            addArgument(MRFormula, Nothing, likelyarg)
-            addArgument(MRFormula, Nothing, requiredarg)
+            addArgument(MRFormula, Nothing, secondarg)
+            addArgument(MRFormula, Nothing, firstarg)
             Return
         End If
 
@@ -335,7 +335,7 @@ Partial Public Class AtRiskUtil
         Dim currentWorksheet As Worksheet = excelData.getCurrentWorksheet()
         Dim correlationsheet As Worksheet = excelData.getCorrelationSheet()
 
-        Dim range_tmp1 As Microsoft.Office.Interop.Excel.Range
+        Dim blockRange As Microsoft.Office.Interop.Excel.Range
         Dim sourcevalue As Double
         Dim destvalue As String
         Dim cell As String
@@ -352,7 +352,7 @@ Partial Public Class AtRiskUtil
                 rg = rg.Offset(0, 1)
             End While
 
-            range_tmp1 = correlationsheet.Range(rg, rg.Offset(0, (-1 * count_column) + 1))
+            blockRange = correlationsheet.Range(rg, rg.Offset(0, (-1 * count_column) + 1))
             destvalue = Convert.ToString(rg.Value, CultureInfo.InvariantCulture)
 
             ' A single row of exactly two cells with nothing below is treated as a bivariate pair,
@@ -380,7 +380,7 @@ Partial Public Class AtRiskUtil
                     End Try
                 End If
                 Try
-                    range_tmp1.FormulaArray = "=" & prefixname & "CopulaBiNormal(" & param & ")"
+                    blockRange.FormulaArray = "=" & prefixname & "CopulaBiNormal(" & param & ")"
                 Catch ex As Exception
 
                 End Try
@@ -391,7 +391,7 @@ Partial Public Class AtRiskUtil
                 correlation_row = correlation_row + 2
             Else
                 rg = correlationsheet.Cells(rg.Row, 1)
-                range_tmp1 = correlationsheet.Range(rg, rg.Offset(0, count_column - 1))
+                blockRange = correlationsheet.Range(rg, rg.Offset(0, count_column - 1))
 
                 Dim formulaStr As String = ""
                 If cell.Length > 0 Then
@@ -409,7 +409,7 @@ Partial Public Class AtRiskUtil
                     formulaStr = "=" & prefixname & "CopulaMultiNormal('" & currentWorksheet.Name & "'!" & cell & ")"
                 End If
 
-                range_tmp1.FormulaArray = formulaStr
+                blockRange.FormulaArray = formulaStr
 
                 rg = correlationsheet.Cells(rg.Row + 2, 1)
 
