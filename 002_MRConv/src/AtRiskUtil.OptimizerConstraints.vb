@@ -9,20 +9,20 @@ Partial Public Class AtRiskUtil
     ' =====================================================================
 
     Private Sub ReadConstraints(ws As Worksheet, m As ARModel)
-        Dim d As Integer = RO_FIRST_ROW
+        Dim row As Integer = RO_FIRST_ROW
         ' RO_MAX_ROW is exclusive, so at most rows 16 to 399 are read.
-        While d < RO_MAX_ROW
+        While row < RO_MAX_ROW
             ' ===== stop at the first empty row ================================
-            Dim cellRef As String = CellFormula(ws, "BD" & d)
-            Dim name As String = CellStr(ws, "BA" & d)
-            Dim fText As String = CellFormula(ws, "AZ" & d)
+            Dim cellRef As String = CellFormula(ws, "BD" & row)
+            Dim name As String = CellStr(ws, "BA" & row)
+            Dim fText As String = CellFormula(ws, "AZ" & row)
             ' The scan ends at the first row with no cell reference, name or formula, so rows
             ' after a gap are never read. A disabled row still counts as filled and does not end
             ' the scan.
             If cellRef.Length = 0 AndAlso name.Length = 0 AndAlso fText.Length = 0 Then Exit While
-            If CellBool(ws, "BM" & d) Then
+            If CellBool(ws, "BM" & row) Then
                 CrystalBallUtil.OptTrace("AtRisk: constraint '" & name & "' is disabled, skipped")
-                d += 1
+                row += 1
                 Continue While
             End If
 
@@ -30,12 +30,12 @@ Partial Public Class AtRiskUtil
             ' ===== common block (row dialog) =================================
             c.Name = Trunc(name, 120)
             ' A blank AX reads as 2, so a constraint is hard unless the cell holds exactly 3.
-            c.IsSoft = CInt(CellNum(ws, "AX" & d, 2)) = 3   ' Hardsoft 2 = HARD, 3 = SOFT
+            c.IsSoft = CInt(CellNum(ws, "AX" & row, 2)) = 3   ' Hardsoft 2 = HARD, 3 = SOFT
             c.Precision = 0
-            Dim prec As Double = CellNum(ws, "BK" & d, -1)
+            Dim prec As Double = CellNum(ws, "BK" & row, -1)
             ' A blank BK reads as -1, so Precision stays 0 unless a positive value is given.
             If prec > 0 Then c.Precision = prec       ' @RISK Precision prefill (optional)
-            c.IsFormulaMode = CInt(CellNum(ws, "AY" & d, 1)) = 2
+            c.IsFormulaMode = CInt(CellNum(ws, "AY" & row, 1)) = 2
             ' ===== left-hand side ============================================
             If c.IsFormulaMode Then
                 c.FormulaText = fText
@@ -45,18 +45,18 @@ Partial Public Class AtRiskUtil
                 CrystalBallUtil.OptTrace("AtRisk: constraint '" & c.Name & "' is formula-mode; its formula needs a helper cell: " & fText)
             Else
                 If cellRef.Length > 0 Then ParseA1(cellRef, "", c.Sheet, c.Row0, c.Col0)
-                c.StatKind = MapStatistic(CInt(CellNum(ws, "BI" & d, 1)))
-                c.Param1 = SanitizeStatParam(c.StatKind, CellNum(ws, "BJ" & d, 0))
+                c.StatKind = MapStatistic(CInt(CellNum(ws, "BI" & row, 1)))
+                c.Param1 = SanitizeStatParam(c.StatKind, CellNum(ws, "BJ" & row, 0))
                 ' Constraint type 6 is a single comparison against the BF bound;
                 ' any other type is a range with bounds in BF and BB.
-                Dim opCode As Integer = CInt(CellNum(ws, "BE" & d, 2))
-                Dim conType As Integer = CInt(CellNum(ws, "BC" & d, 6))
+                Dim opCode As Integer = CInt(CellNum(ws, "BE" & row, 2))
+                Dim conType As Integer = CInt(CellNum(ws, "BC" & row, 6))
                 Dim loN As Double = 0 : Dim loR As String = ""
-                ReadBound(ws, "BF" & d, loN, loR)             ' lower bound (single)
+                ReadBound(ws, "BF" & row, loN, loR)             ' lower bound (single)
                 If conType <> 6 Then
                     c.Op = 6
                     Dim upN As Double = 0 : Dim upR As String = ""
-                    ReadBound(ws, "BB" & d, upN, upR)         ' upper bound (range only)
+                    ReadBound(ws, "BB" & row, upN, upR)         ' upper bound (range only)
                     ' In a range constraint RhsA holds the upper bound from BB and RhsB the lower
                     ' bound from BF. This is the reverse of a single comparison, where RhsA holds
                     ' the BF bound.
@@ -71,22 +71,22 @@ Partial Public Class AtRiskUtil
             ' ===== soft penalty / sample scope ================================
             If c.IsSoft Then
                 ' Soft-constraint curve classification
-                ParsePenalty(CellFormula(ws, "BG" & d), c)
+                ParsePenalty(CellFormula(ws, "BG" & row), c)
             Else
                 ' Only 0 and 2 change ScopeSample. A blank cell reads as 1 and leaves ScopeSample
                 ' unchanged.
-                Dim sample As Integer = CInt(CellNum(ws, "BH" & d, 1))
+                Dim sample As Integer = CInt(CellNum(ws, "BH" & row, 1))
                 If sample = 0 Then
                     c.ScopeSample = True
                 ElseIf sample = 2 Then
                     c.ScopeSample = False
                 End If
             End If
-            c.UseEF = CellBool(ws, "BN" & d)
+            c.UseEF = CellBool(ws, "BN" & row)
             If c.UseEF Then
-                c.EfLo = CellNum(ws, "BQ" & d, 0)
-                c.EfHi = CellNum(ws, "BR" & d, 0)
-                c.EfN = CInt(CellNum(ws, "BS" & d, 0))
+                c.EfLo = CellNum(ws, "BQ" & row, 0)
+                c.EfHi = CellNum(ws, "BR" & row, 0)
+                c.EfN = CInt(CellNum(ws, "BS" & row, 0))
             End If
 
             ' ===== EXPAND A RANGE ========================================
@@ -122,7 +122,7 @@ Partial Public Class AtRiskUtil
                 ' A single-cell reference keeps the position parsed from BD above.
                 m.Cons.Add(c)
             End If
-            d += 1
+            row += 1
         End While
     End Sub
 

@@ -63,18 +63,18 @@ Partial Public Class AtRiskUtil
 
         Dim r1 As String = s.Substring(0, colon)
         Dim r2 As String = s.Substring(colon + 1)
-        Dim c1r1, c2r1, c1r2, c2r2 As Integer
+        Dim row1, col1, row2, col2 As Integer
         Dim dummy As String = ""
         ' ParseA1 gives the row in the first out value and the column in the second. The sheet
         ' comes from the outer prefix, so dummy is thrown away.
-        ParseA1(r1, "", dummy, c1r1, c2r1)
-        ParseA1(r2, "", dummy, c1r2, c2r2)
+        ParseA1(r1, "", dummy, row1, col1)
+        ParseA1(r2, "", dummy, row2, col2)
 
         ' Min/Max lets reversed corners work, so "C22:C20" expands the same as "C20:C22".
-        Dim rS As Integer = Math.Min(c1r1, c1r2)
-        Dim rE As Integer = Math.Max(c1r1, c1r2)
-        Dim cS As Integer = Math.Min(c2r1, c2r2)
-        Dim cE As Integer = Math.Max(c2r1, c2r2)
+        Dim rS As Integer = Math.Min(row1, row2)
+        Dim rE As Integer = Math.Max(row1, row2)
+        Dim cS As Integer = Math.Min(col1, col2)
+        Dim cE As Integer = Math.Max(col1, col2)
 
         ' Row-major order means "$C$10:$D$11" gives C10, D10, C11, D11. Range cells always come
         ' out absolute.
