@@ -630,10 +630,10 @@ Partial Public Class AtRiskUtil
     Next
   End Sub
 
-  Public Sub initFormula(ByRef formula As String, ByRef ty As String)
-    ' Starts "ty(" with no closing parenthesis. Each added argument brings its own trailing
+  Public Sub initFormula(ByRef formula As String, ByRef functionName As String)
+    ' Starts "functionName(" with no closing parenthesis. Each added argument brings its own trailing
     ' separator.
-    formula = ty & "("
+    formula = functionName & "("
   End Sub
 
   Public Sub addOptionalArgument(ByRef formula As String, ByRef name As Object, ByRef argument As Object)

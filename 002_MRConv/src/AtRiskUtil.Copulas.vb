@@ -206,10 +206,10 @@ Partial Public Class AtRiskUtil
 
             ' Each copula takes a two-row block on the copula sheet, so the copula at map index i
             ' starts 2*(i-1) rows below A1. For example, the third copula starts at A5.
-            Dim repeater As Integer = 0
+            Dim offset As Integer = 0
             If (i > 1) Then
                 For j = 1 To i - 1
-                    repeater = repeater + 2
+                    offset = offset + 2
                 Next j
             End If
 
@@ -229,8 +229,8 @@ Partial Public Class AtRiskUtil
             j0 = newcopula.CopulaSize - 1
 
             Dim rng As Excel.Range
-            If repeater > 0 Then
-                rng = wsCopula.Range("A1").Offset(repeater, 0)
+            If offset > 0 Then
+                rng = wsCopula.Range("A1").Offset(offset, 0)
             Else
                 rng = wsCopula.Range("A1")
             End If
@@ -261,8 +261,8 @@ Partial Public Class AtRiskUtil
 
             ' The copula index is 1-based, and the distribution links to the column of that member
             ' inside the block. With index 2 in a block at A5, the link is to B5.
-            repeater = CInt(stringmap.findElement("copulaIndex").ToString) - 1
-            formula = formula & "'" & wsCopula.Name & "'!" & TR.Offset(0, repeater).AddressLocal & qw
+            offset = CInt(stringmap.findElement("copulaIndex").ToString) - 1
+            formula = formula & "'" & wsCopula.Name & "'!" & TR.Offset(0, offset).AddressLocal & qw
 
         Else
             ok = False
