@@ -612,7 +612,7 @@ Partial Public Class AtRiskUtil
           If (Not flagName) Then
             ' A plain cell reference for the position is replaced by that cell's value. A
             ' defined name is kept as text.
-            tstr = CType(ws, Excel._Worksheet).Range(tstr).Value.ToString
+            tstr = ws.Range(tstr).Value.ToString
           End If
         End If
 

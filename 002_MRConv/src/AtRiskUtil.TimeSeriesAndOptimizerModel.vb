@@ -1,7 +1,7 @@
 Imports MRConv.CrystalBallUtil
 Imports MRConv.SimCoreUtil
 
-Partial Public Class AtRiskUtil        ' split into several source files, methods grouped logically
+Partial Public Class AtRiskUtil
 
 #Region "Time series converter"
     ' ===================================================================
