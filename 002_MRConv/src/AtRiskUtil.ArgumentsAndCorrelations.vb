@@ -19,7 +19,7 @@ Partial Public Class AtRiskUtil
     End If
   End Function
 
-  Public Function constructMRFunctions(ByRef stringmap As StringMap, num As Int32, ByRef correlationmap As StringMap, ByRef copulamap As CopulaMap, Optional obj As Boolean = True) As String
+  Public Function constructMRFunctions(ByRef stringmap As StringMap, num As Int32, ByRef correlationmap As StringMap, ByRef copulamap As CopulaMap, Optional asObject As Boolean = True) As String
     Dim params As StringMap = New StringMap
     Dim str As String
     If num = 1 Then
@@ -55,7 +55,7 @@ Partial Public Class AtRiskUtil
         res = "=" & str
       End If
 
-      If (obj) Then
+      If (asObject) Then
         ' Adds "Object" before the "(" after each occurrence of prefixname. With prefix P,
         ' "=PNormal(0,1)" becomes "=PNormalObject(0,1)".
         Dim ind As Int32 = res.IndexOf(prefixname)
@@ -71,7 +71,7 @@ Partial Public Class AtRiskUtil
     End If
   End Function
 
-  Public Sub RemoveAllDoubleQuotasFromEq(ByRef eq As String)
+  Public Sub RemoveAllDoubleQuotesFromEq(ByRef eq As String)
     eq = eq.Trim
     ' At most one quote is removed from each end after trimming. Quotes inside the text stay.
     If eq.Length > 0 AndAlso eq.Chars(0) = """" Then eq = eq.Remove(0, 1)
@@ -126,7 +126,7 @@ Partial Public Class AtRiskUtil
     Dim ind As Int32
     Dim inNameFlag As Boolean = False
     Dim currparam As Int32 = 1
-    Dim ignoreInNameFlag As Boolean = False
+    Dim endOfArguments As Boolean = False
     Dim innerparen As Int32 = 0
     Dim innercurl As Int32 = 0
 
@@ -136,7 +136,7 @@ Partial Public Class AtRiskUtil
       ind = ind + 1
       ' The scan stops once the wanted argument is passed, the text ends, or the outer call's
       ' closing parenthesis is reached.
-      Do While currparam <= param And ind <= Len(formula) And Not ignoreInNameFlag
+      Do While currparam <= param And ind <= Len(formula) And Not endOfArguments
 
         ' Check for a double qoute
         If Mid(formula, ind, 1) = """" Then
@@ -188,7 +188,7 @@ Partial Public Class AtRiskUtil
           ' Depth -1 means the closing parenthesis of the outer call, so the argument list is
           ' finished.
           If innerparen = -1 Then
-            ignoreInNameFlag = True
+            endOfArguments = True
           End If
 
 
@@ -542,21 +542,21 @@ Partial Public Class AtRiskUtil
             Continue For
           End Try
         End If
-        Dim flagNoCorrName As Boolean = True
+        Dim rangeFound As Boolean = True
         If Not flagName And Not IsNumeric(tstr) Then
           Try
             ' The reference is tried on the current sheet first, then at application level for
             ' references that name another sheet.
             range = ws.Range(tstr)
           Catch ex As Exception
-            flagNoCorrName = False
+            rangeFound = False
           End Try
-          If Not flagNoCorrName Then
+          If Not rangeFound Then
             Try
               range = wb.Application.Range(tstr)
-              flagNoCorrName = True
+              rangeFound = True
             Catch ex As Exception
-              flagNoCorrName = False
+              rangeFound = False
             End Try
           End If
           If tstr.IndexOf("!") < 0 Then
@@ -564,21 +564,21 @@ Partial Public Class AtRiskUtil
           End If
         End If
 
-        Dim Dim1 As Integer
-        If flagNoCorrName Then
+        Dim dimension As Integer
+        If rangeFound Then
           Try
             ' The dimension is the square root of the cell count, so a 3x3 range of 9 cells
             ' gives 3. Any failure, including an unresolved range, gives 1.
-            Dim1 = Math.Sqrt(range.Cells.Count)
+            dimension = Math.Sqrt(range.Cells.Count)
           Catch ex As Exception
-            Dim1 = 1
+            dimension = 1
           End Try
         Else
-          Dim1 = 1
+          dimension = 1
         End If
 
 
-        map.addElement(tstr, Dim1)
+        map.addElement(tstr, dimension)
 
         Exit Sub
       End If
@@ -612,7 +612,7 @@ Partial Public Class AtRiskUtil
           If (Not flagName) Then
             ' A plain cell reference for the position is replaced by that cell's value. A
             ' defined name is kept as text.
-            tstr = CType(ws, Excel._Worksheet).Range(tstr).Value.ToString
+            tstr = ws.Range(tstr).Value.ToString
           End If
         End If
 
@@ -630,10 +630,10 @@ Partial Public Class AtRiskUtil
     Next
   End Sub
 
-  Public Sub initFormula(ByRef formula As String, ByRef ty As String)
-    ' Starts "ty(" with no closing parenthesis. Each added argument brings its own trailing
+  Public Sub initFormula(ByRef formula As String, ByRef functionName As String)
+    ' Starts "functionName(" with no closing parenthesis. Each added argument brings its own trailing
     ' separator.
-    formula = ty & "("
+    formula = functionName & "("
   End Sub
 
   Public Sub addOptionalArgument(ByRef formula As String, ByRef name As Object, ByRef argument As Object)
@@ -689,10 +689,10 @@ Partial Public Class AtRiskUtil
         range = tws.Range("A1")
       End If
       Dim ran As Excel.Range = range
-      range = tws.Range(ran, range.Offset(0, CType(ind2, Int32)))
+      range = tws.Range(ran, range.Offset(0, ind2))
       ' The row is written only while it does not already hold the multivariate copula, so later
       ' variables of the same matrix reuse it.
-      If CType(range, Excel.Range).FormulaArray.IndexOf(prefixname & "CopulaMultiNormal") = -1 Then
+      If range.FormulaArray.IndexOf(prefixname & "CopulaMultiNormal") = -1 Then
         Dim eq As String = stringmap.findElement("corrMat").ToString
         If eq.Length > 0 Then
           Dim c As Char = eq.Chars(0)
@@ -700,7 +700,7 @@ Partial Public Class AtRiskUtil
           ' being written.
           If c = "'" Then eq = "'" & eq
         End If
-        CType(range, Excel.Range).FormulaArray = eq
+        range.FormulaArray = eq
       End If
       ' The variable's cell is on the same row at column corrIndex. With corrIndex 3 and the row
       ' starting at A5, the cell is C5.
@@ -739,7 +739,7 @@ Partial Public Class AtRiskUtil
         range = tws.Range(ran, range.Offset(0, ind2))
         ' The RiskDepC coefficient is written across the block as an array formula. RiskIndepC has
         ' none, so it leaves the block as its partner wrote it, whichever cell comes first.
-        If Not stringmap.findElement("corrCoeff") Is Nothing Then CType(range, Excel.Range).FormulaArray = stringmap.findElement("corrCoeff")
+        If Not stringmap.findElement("corrCoeff") Is Nothing Then range.FormulaArray = stringmap.findElement("corrCoeff")
 
 
         ' corrIndex is "1" for RiskIndepC and "2" for RiskDepC, which selects column A or B of
