@@ -11,12 +11,12 @@ Partial Public Class CrystalBallUtil
     Function constructMRFunction(ByRef stringmap As StringMap, ByRef location As Excel.Range) As String
 
 
-        Dim dvariablename As String
+        Dim MRFormula As String
         Dim args As Object
         Dim arg As String
 
 
-        dvariablename = ""
+        MRFormula = ""
         Dim wrapInParentheses As Boolean = False
 
 
@@ -31,55 +31,55 @@ Partial Public Class CrystalBallUtil
 
             'CB distributions
             Case "beta"
-                initFormula(dvariablename, prefixname & "Beta")
+                initFormula(MRFormula, prefixname & "Beta")
                 ' args is cleared before every addArgument call throughout. Keep this pattern when
                 ' adding arguments.
                 args = Nothing
                 arg = stringmap.findElement("alpha").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("beta").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "beta2"
 
-                initFormula(dvariablename, prefixname & "Beta4")
+                initFormula(MRFormula, prefixname & "Beta4")
                 args = Nothing
                 arg = stringmap.findElement("alpha").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("beta").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("min").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("max").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "betapert"
-                initFormula(dvariablename, prefixname & "Pert")
+                initFormula(MRFormula, prefixname & "Pert")
                 args = Nothing
                 arg = stringmap.findElement("min").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("likeliest").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("max").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "binomial"
-                initFormula(dvariablename, prefixname & "Binomial")
+                initFormula(MRFormula, prefixname & "Binomial")
                 args = Nothing
                 arg = stringmap.findElement("trials").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("probability").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "discruniform"
-                initFormula(dvariablename, prefixname & "DUniform")
+                initFormula(MRFormula, prefixname & "DUniform")
 
                 dim min as string= stringmap.findElement("min").ToString
                 dim max as string = stringmap.findElement("max").ToString
@@ -101,168 +101,168 @@ Partial Public Class CrystalBallUtil
                 args = Nothing
                 ' min and max are combined into one argument rather than two.
                 arg=createValuesArray(min,max)
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
 
             Case "exponential"
-                initFormula(dvariablename, prefixname & "Expon")
+                initFormula(MRFormula, prefixname & "Expon")
 
                 args = Nothing
                 ' The rate is turned into its reciprocal in the formula text, e.g. rate 0.25 gives
                 ' "1/0.25", which is 4.
                 arg= "1/" & stringmap.findElement("rate").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "gamma"
-                initFormula(dvariablename, prefixname & "Gamma")
+                initFormula(MRFormula, prefixname & "Gamma")
 
                 args = Nothing
                 arg = stringmap.findElement("shape").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("scale").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "geometric"
-                initFormula(dvariablename, prefixname & "Geometric")
+                initFormula(MRFormula, prefixname & "Geometric")
 
                 args = Nothing
                 arg = stringmap.findElement("probability").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "hypergeometric2"
-                initFormula(dvariablename, prefixname & "Hypergeo")
+                initFormula(MRFormula, prefixname & "Hypergeo")
 
                 args = Nothing
                 arg = stringmap.findElement("success").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("trials").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("pop").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "hypergeometric"
-                initFormula(dvariablename, prefixname & "Hypergeo")
+                initFormula(MRFormula, prefixname & "Hypergeo")
 
                 args = Nothing
                 ' This case receives a probability rather than a count, so the first argument is
                 ' built as prob*pop. For example, prob 0.3 and pop 50 give "0.3*50", which is 15.
                 ' hypergeometric2 passes "success" directly.
                 arg = stringmap.findElement("prob").ToString & "*" & stringmap.findElement("pop").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("trials").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("pop").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "logistic"
-                initFormula(dvariablename, prefixname & "Logistic")
+                initFormula(MRFormula, prefixname & "Logistic")
 
                 args = Nothing
                 arg = stringmap.findElement("mean").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("scale").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "lognormal"
-                initFormula(dvariablename, prefixname & "Lognormal")
+                initFormula(MRFormula, prefixname & "Lognormal")
 
                 args = Nothing
                 arg = stringmap.findElement("mean").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("stddev").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "lognormal2"
                 ' lognormal2 passes the same mean and stddev keys as lognormal, but to a different
                 ' target function.
-                initFormula(dvariablename, prefixname & "LognormalE")
+                initFormula(MRFormula, prefixname & "LognormalE")
 
                 args = Nothing
                 arg = stringmap.findElement("mean").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("stddev").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "maxextreme"
-                initFormula(dvariablename, prefixname & "ExtValueMax")
+                initFormula(MRFormula, prefixname & "ExtValueMax")
 
                 args = Nothing
                 arg = stringmap.findElement("likeliest").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
 
                 arg = stringmap.findElement("scale").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "minextreme"
-                initFormula(dvariablename, prefixname & "ExtValueMin")
+                initFormula(MRFormula, prefixname & "ExtValueMin")
 
                 args = Nothing
                 arg = stringmap.findElement("likeliest").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("scale").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "negbinomial"
-                initFormula(dvariablename, prefixname & "NegBin")
+                initFormula(MRFormula, prefixname & "NegBin")
 
                 args = Nothing
                 arg = stringmap.findElement("shape").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("probability").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "normal"
-                initFormula(dvariablename, prefixname & "Normal")
+                initFormula(MRFormula, prefixname & "Normal")
 
                 args = Nothing
                 arg = stringmap.findElement("mean").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("stddev").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "pareto"
-                initFormula(dvariablename, prefixname & "Pareto")
+                initFormula(MRFormula, prefixname & "Pareto")
 
                 args = Nothing
                 arg = stringmap.findElement("shape").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("location").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "poisson"
-                initFormula(dvariablename, prefixname & "Poisson")
+                initFormula(MRFormula, prefixname & "Poisson")
 
                 args = Nothing
                 arg = stringmap.findElement("rate").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "student"
-                initFormula(dvariablename, prefixname & "Student3")
+                initFormula(MRFormula, prefixname & "Student3")
 
                 args = Nothing
                 arg = stringmap.findElement("midpoint").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 ' The scale is rescaled by the square root of deg/(deg-2), e.g. scale 2 with deg 6
@@ -270,91 +270,91 @@ Partial Public Class CrystalBallUtil
                 ' 2. At deg = 2 the spreadsheet divides by zero.
                 arg = stringmap.findElement("scale").ToString & "*(" & stringmap.findElement("deg").ToString & _
                     "/(" & stringmap.findElement("deg").ToString & "-2))^(1/2)"
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("deg").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "triangular"
-                initFormula(dvariablename, prefixname & "Triangle")
+                initFormula(MRFormula, prefixname & "Triangle")
 
                 args = Nothing
                 arg = stringmap.findElement("min").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("likeliest").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 args = Nothing
                 arg = stringmap.findElement("max").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "uniform"
-                initFormula(dvariablename, prefixname & "Uniform")
+                initFormula(MRFormula, prefixname & "Uniform")
 
                 args = Nothing
                 arg = stringmap.findElement("min").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("max").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "weibull"
-                initFormula(dvariablename, prefixname & "Weibull")
+                initFormula(MRFormula, prefixname & "Weibull")
 
                 args = Nothing
                 arg = stringmap.findElement("shape").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("scale").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "yesno"
-                initFormula(dvariablename, prefixname & "Bernoulli")
+                initFormula(MRFormula, prefixname & "Bernoulli")
 
                 args = Nothing
                 arg = stringmap.findElement("probability").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
                 'RV functions
             Case "getassumper"
-                initFormula(dvariablename, prefixname & "Simulate")
+                initFormula(MRFormula, prefixname & "Simulate")
                 ' The distribution object is built from the same stringmap and passed as the first
                 ' argument, ahead of the percent.
                 dim distobj as string = constructMRDistObj(stringmap)
                 args = Nothing
-                addArgument(dvariablename, args, distobj)
+                addArgument(MRFormula, args, distobj)
                 args = Nothing
                 ' The percent is divided by 100 in the formula text, e.g. 95 becomes "95/100".
                 arg = stringmap.findElement("percent").ToString & "/100"
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
 
             Case "getcertainty"
-                initFormula(dvariablename, prefixname & "SimProbability")
+                initFormula(MRFormula, prefixname & "SimProbability")
 
                 args = Nothing
                 arg = stringmap.findElement("fore").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 arg = stringmap.findElement("value").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "getforepercent"
-                initFormula(dvariablename, prefixname & "SimPercentile")
+                initFormula(MRFormula, prefixname & "SimPercentile")
 
                 args = Nothing
                 arg = stringmap.findElement("fore").ToString
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
                 args = Nothing
                 ' The same percent-to-fraction text is used here as for getassumper.
                 arg = stringmap.findElement("percent").ToString & "/100"
-                addArgument(dvariablename, args, arg)
+                addArgument(MRFormula, args, arg)
 
             Case "iterations"
-                initFormula(dvariablename, prefixname & "CurrentSim")
+                initFormula(MRFormula, prefixname & "CurrentSim")
 
             Case "getforestat"
 
@@ -370,88 +370,88 @@ Partial Public Class CrystalBallUtil
                 Select Case index
 
                     Case "1" 'current sample
-                        initFormula(dvariablename, prefixname & "CurrentSample")
+                        initFormula(MRFormula, prefixname & "CurrentSample")
 
                     Case "2" 'mean
-                        initFormula(dvariablename, prefixname & "SimMean")
+                        initFormula(MRFormula, prefixname & "SimMean")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "5" 'stdev
-                        initFormula(dvariablename, prefixname & "SimStdev")
+                        initFormula(MRFormula, prefixname & "SimStdev")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "6" 'variance
-                        initFormula(dvariablename, prefixname & "SimVariance")
+                        initFormula(MRFormula, prefixname & "SimVariance")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "7" 'skewness
-                        initFormula(dvariablename, prefixname & "SimSkewness")
+                        initFormula(MRFormula, prefixname & "SimSkewness")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "8" 'kurtosis
-                        initFormula(dvariablename, prefixname & "SimKurtosis")
+                        initFormula(MRFormula, prefixname & "SimKurtosis")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "9" 'coefficent of variablity
-                        initFormula(dvariablename, prefixname & "SimCofV")
+                        initFormula(MRFormula, prefixname & "SimCofV")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "10" 'min
-                        initFormula(dvariablename, prefixname & "SimMin")
+                        initFormula(MRFormula, prefixname & "SimMin")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "11" 'max
-                        initFormula(dvariablename, prefixname & "SimMax")
+                        initFormula(MRFormula, prefixname & "SimMax")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "12" 'range
                         ' The range code is built as the maximum minus the minimum of the same
                         ' range.
-                        initFormula(dvariablename, prefixname & "SimMax")
+                        initFormula(MRFormula, prefixname & "SimMax")
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                         ' The SimMax call is closed before "-SimMin(" is appended, so the result
                         ' reads as SimMax(range)-SimMin(range). wrapInParentheses has it wrapped in
                         ' parentheses at the end.
-                        cleanupFormula(dvariablename)
-                        dvariablename = dvariablename & "-" & prefixname & "SimMin("
+                        cleanupFormula(MRFormula)
+                        MRFormula = MRFormula & "-" & prefixname & "SimMin("
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         ' This flag only takes effect when no shift is set.
                         wrapInParentheses = True
 
 
                     Case "50" 'six sigma Cp
-                        initFormula(dvariablename, prefixname & "SixSigmaCp")
+                        initFormula(MRFormula, prefixname & "SixSigmaCp")
                         ' The current worksheet is activated before the add-in is asked for
                         ' forecast values. The following cases do not activate it again, so they
                         ' run against whichever sheet is active at that point.
@@ -463,91 +463,91 @@ Partial Public Class CrystalBallUtil
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "51" 'Six Sigma Cpk lower
-                        initFormula(dvariablename, prefixname & "SixSigmaCpkLower")
+                        initFormula(MRFormula, prefixname & "SixSigmaCpkLower")
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "52" 'six sigma cpk upper
-                        initFormula(dvariablename, prefixname & "SixSigmaCpkUpper")
+                        initFormula(MRFormula, prefixname & "SixSigmaCpkUpper")
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
 
                     Case "53" 'six sigma cpk
-                        initFormula(dvariablename, prefixname & "SixSigmaCpk")
+                        initFormula(MRFormula, prefixname & "SixSigmaCpk")
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "54" 'six sigma cpm
-                        initFormula(dvariablename, prefixname & "SixSigmaCpm")
+                        initFormula(MRFormula, prefixname & "SixSigmaCpm")
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
                         Dim target As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 22)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(target)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "55" 'six sigma Z lower
-                        initFormula(dvariablename, prefixname & "SixSigmaZlower")
+                        initFormula(MRFormula, prefixname & "SixSigmaZlower")
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "56" 'six sigma Z upper
-                        initFormula(dvariablename, prefixname & "SixSigmaZupper")
+                        initFormula(MRFormula, prefixname & "SixSigmaZupper")
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "57" 'six sigma expected defects normal
                         ' The leading "-" is part of the function name string, so the formula
                         ' starts as a negated eNormal call.
-                        initFormula(dvariablename, "-" & prefixname & "eNormal")
+                        initFormula(MRFormula, "-" & prefixname & "eNormal")
 
                         'find stdev for the normal shift
 
@@ -559,23 +559,23 @@ Partial Public Class CrystalBallUtil
 
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "1"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         ' The third argument is a sum of two nested calls written inline, with qw
                         ' separating their arguments. Each call gets the range, one add-in value
                         ' and a trailing 0.
                         arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + qw + CStr(mean) + qw + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + qw + CStr(stddev) + qw + "0)"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
 
                     ' This case is built like 57 without the leading "-", and it also reads a
                     ' shift from the add-in run preferences.
                     Case "58" 'six sigma expected defects normal 1 - sided
 
-                        initFormula(dvariablename, prefixname & "Normal")
+                        initFormula(MRFormula, prefixname & "Normal")
 
                         'find stdev for the normal shift
 
@@ -586,13 +586,13 @@ Partial Public Class CrystalBallUtil
 
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "1"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + qw + CStr(mean) + qw + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + qw + CStr(stddev) + qw + "0)"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                         ' This is the only place shift is set. A non-Nothing value here makes the
                         ' final formula subtract it, as shown at the end.
@@ -600,43 +600,43 @@ Partial Public Class CrystalBallUtil
 
                     Case "59" 'six sigma probability of defect shift lower
 
-                        initFormula(dvariablename, prefixname & "SixSigmaProbDefectShiftLower")
+                        initFormula(MRFormula, prefixname & "SixSigmaProbDefectShiftLower")
 
                         'setup mean for the ProbDefectShiftLower
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "60" 'six sigma probability of defect shift upper
 
-                        initFormula(dvariablename, prefixname & "SixSigmaProbDefectShiftUpper")
+                        initFormula(MRFormula, prefixname & "SixSigmaProbDefectShiftUpper")
 
                         'setup the stddev for the ProbDefectShiftUpper
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                         'six sigma probability of defect shift
                     Case "61"
                         ' The arguments follow the same order as in 64: range, the two add-in
                         ' values, then 0.
-                        initFormula(dvariablename, prefixname & "SixSigmaProbDefectShift")
+                        initFormula(MRFormula, prefixname & "SixSigmaProbDefectShift")
 
                         'Get mean and stdev
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
@@ -645,16 +645,16 @@ Partial Public Class CrystalBallUtil
                         'add the range, mean, stdev and a target = 0
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
 
                         'six sigma defect shift ppm
@@ -662,57 +662,57 @@ Partial Public Class CrystalBallUtil
 
                         ' The lower and upper variants take the range, one add-in value and a
                         ' trailing 0. The combined variant takes both values.
-                        initFormula(dvariablename, prefixname & "SixSigmaDefectShiftPPMLower")
+                        initFormula(MRFormula, prefixname & "SixSigmaDefectShiftPPMLower")
 
                         'setup mean for the DefectShiftPPMLower
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "63"
 
-                        initFormula(dvariablename, prefixname & "SixSigmaDefectShiftPPMUpper")
+                        initFormula(MRFormula, prefixname & "SixSigmaDefectShiftPPMUpper")
 
                         'setup the stddev for the DefectShiftPPMUpper
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
                     Case "64"
 
-                        initFormula(dvariablename, prefixname & "SixSigmaDefectShiftPPM")
+                        initFormula(MRFormula, prefixname & "SixSigmaDefectShiftPPM")
 
                         Dim mean As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 20)
                         Dim stddev As Object = xlApp.Run("'CBDevKit.xla'!cb.GetFore", stringmap.findElement("range").ToString, 21)
 
                         args = Nothing
                         arg = stringmap.findElement("range").ToString
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(mean)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = CStr(stddev)
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
                         args = Nothing
                         arg = "0"
-                        addArgument(dvariablename, args, arg)
+                        addArgument(MRFormula, args, arg)
 
 
                 End Select
@@ -721,25 +721,25 @@ Partial Public Class CrystalBallUtil
         ' The order matters. First the separator is appended, then addMRShift adds its part, then
         ' cleanupFormula runs. cleanupFormula must run before the parenthesis wrapping below,
         ' because the wrapping encloses the finished string.
-        dvariablename = dvariablename & qw
+        MRFormula = MRFormula & qw
 
-        addMRShift(dvariablename, stringmap)
+        addMRShift(MRFormula, stringmap)
 
-        cleanupFormula(dvariablename)
+        cleanupFormula(MRFormula)
 
         ' A shift is set only by index 58, and it wraps the whole call as one subtraction, e.g. a
         ' formula F with shift 1.5 becomes "(F-1.5)". When there is no shift, index 12's
         ' subtraction is parenthesised instead, so it behaves as one value wherever the result is
         ' embedded.
         If (shift IsNot Nothing) Then
-            dvariablename = "(" & dvariablename & "-" & CStr(shift) & ")"
+            MRFormula = "(" & MRFormula & "-" & CStr(shift) & ")"
         Else
             If (wrapInParentheses) Then
-                dvariablename = "(" & dvariablename & ")"
+                MRFormula = "(" & MRFormula & ")"
             End If
         End If
 
-        Return dvariablename
+        Return MRFormula
 
     End Function
 
