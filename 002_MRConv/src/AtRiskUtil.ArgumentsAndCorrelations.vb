@@ -115,9 +115,9 @@ Partial Public Class AtRiskUtil
   End Sub
 
   ''' <summary>
-  ''' Returns the param-th argument (1-based) of the first call in formula, using qw as the
+  ''' Returns the param-th argument (1-based) of the first call in formula, using argSeparator as the
   ''' separator. Separators inside quotes, nested parentheses or braces do not split arguments.
-  ''' Example with qw = ",": "RiskNormal(10,2,RiskName(""A""))" gives "2" for param 2,
+  ''' Example with argSeparator = ",": "RiskNormal(10,2,RiskName(""A""))" gives "2" for param 2,
   ''' "RiskName(""A"")" for 3 and "" for 4. It also returns "" when formula has no "(".
   ''' </summary>
   Public Function extractParameter(ByRef formula As String, ByRef param As Int32)
@@ -169,7 +169,7 @@ Partial Public Class AtRiskUtil
 
         ' Check for the separator flag
         If Not inNameFlag And innerparen = 0 And innercurl = 0 Then
-          If Mid(formula, ind, 1) = qw Then
+          If Mid(formula, ind, 1) = argSeparator Then
             currparam = currparam + 1
           End If
         End If
@@ -197,14 +197,14 @@ Partial Public Class AtRiskUtil
               res = res + Mid(formula, ind, 1)
             End If
           Else
-            If Not Mid(formula, ind, 1) = qw And Not innerparen = -1 Then
+            If Not Mid(formula, ind, 1) = argSeparator And Not innerparen = -1 Then
               If param = currparam Then
                 res = res + Mid(formula, ind, 1)
               End If
             End If
             ' A separator inside braces belongs to an array constant and stays in the argument
             ' text.
-            If Mid(formula, ind, 1) = qw And Not innercurl = 0 Then
+            If Mid(formula, ind, 1) = argSeparator And Not innercurl = 0 Then
               If param = currparam Then
                 res = res + Mid(formula, ind, 1)
               End If
@@ -641,18 +641,18 @@ Partial Public Class AtRiskUtil
       If name Is Nothing Then
         ' Nothing is appended when argument is Nothing. When name is given, the value is wrapped
         ' as name(argument).
-        formula = formula & argument.ToString & qw
+        formula = formula & argument.ToString & argSeparator
       Else
-        formula = formula & name.ToString & "(" & argument.ToString & ")" & qw
+        formula = formula & name.ToString & "(" & argument.ToString & ")" & argSeparator
       End If
     End If
   End Sub
 
   Public Sub addArgument(ByRef formula As String, Optional ByRef name As Object = Nothing, Optional ByRef argument As String = Nothing)
     If name Is Nothing Then
-      formula = formula & argument & qw
+      formula = formula & argument & argSeparator
     Else
-      formula = formula & name.ToString & "(" & argument.ToString & ")" & qw
+      formula = formula & name.ToString & "(" & argument.ToString & ")" & argSeparator
     End If
   End Sub
 
@@ -707,7 +707,7 @@ Partial Public Class AtRiskUtil
       ind = CType(stringmap.findElement("corrIndex").ToString, Integer) - 1
 
 
-      formula = formula & "'" + tws.Name + "'!" + ran.Offset(0, ind).AddressLocal + qw
+      formula = formula & "'" + tws.Name + "'!" + ran.Offset(0, ind).AddressLocal + argSeparator
     Else
       'If corrdep
       If Not stringmap.findElement("corrDepMat") Is Nothing Then
@@ -746,7 +746,7 @@ Partial Public Class AtRiskUtil
         ' that row.
         ind = CType(stringmap.findElement("corrIndex"), Integer) - 1
 
-        formula = formula & "'" + tws.Name + "'!" + ran.Offset(0, ind).AddressLocal + qw
+        formula = formula & "'" + tws.Name + "'!" + ran.Offset(0, ind).AddressLocal + argSeparator
       Else
         ' With neither a matrix nor a dependency ID present, formula is left unchanged.
         addMRcorrelation = False
@@ -759,7 +759,7 @@ Partial Public Class AtRiskUtil
   Public Sub addMRShift(ByRef formula As String, ByRef map As StringMap)
 
     If Not (map.findElement("shift") Is Nothing) Then
-      formula = formula & prefixname & "Shift(" + map.findElement("shift").ToString + ")" & qw
+      formula = formula & prefixname & "Shift(" + map.findElement("shift").ToString + ")" & argSeparator
       ' Cleared after writing so a second call does not emit the shift twice.
       map.ClearElement("shift")
     End If
@@ -768,7 +768,7 @@ Partial Public Class AtRiskUtil
   Public Sub addMRStatic(ByRef formula As String, ByRef map As StringMap)
 
     If Not (map.findElement("static") Is Nothing) Then
-      formula = formula & prefixname & "Static(" + map.findElement("static").ToString + ")" & qw
+      formula = formula & prefixname & "Static(" + map.findElement("static").ToString + ")" & argSeparator
       ' Cleared after writing so a second call does not emit it twice.
       map.ClearElement("static")
     End If

@@ -262,7 +262,7 @@ Partial Public Class AtRiskUtil
             ' The copula index is 1-based, and the distribution links to the column of that member
             ' inside the block. With index 2 in a block at A5, the link is to B5.
             offset = CInt(stringmap.findElement("copulaIndex").ToString) - 1
-            formula = formula & "'" & wsCopula.Name & "'!" & TR.Offset(0, offset).AddressLocal & qw
+            formula = formula & "'" & wsCopula.Name & "'!" & TR.Offset(0, offset).AddressLocal & argSeparator
 
         Else
             ok = False
@@ -351,29 +351,29 @@ Partial Public Class AtRiskUtil
                 If args.CopulaType = "GAUSSIAN" Then
                     expr = "=" & prefixname & "CopulaBiNormal(" & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "T" Then
-                    expr = "=" & prefixname & "CopulaBiT(" & args.SimpleArg & qw & args.MatrixArg & ")"
+                    expr = "=" & prefixname & "CopulaBiT(" & args.SimpleArg & argSeparator & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "EMPIRICAL" Then
                     expr = "=" & prefixname & "CopulaData(" & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "CLAYTON" Then
-                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & qw & "1)"
+                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & argSeparator & "1)"
                 ElseIf args.CopulaType = "CLAYTONR" Then
-                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & qw & "4)"
+                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & argSeparator & "4)"
                 ElseIf args.CopulaType = "CLAYTONRX" Then
-                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & qw & "3)"
+                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & argSeparator & "3)"
                 ElseIf args.CopulaType = "CLAYTONRY" Then
-                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & qw & "2)"
+                    expr = "=" & prefixname & "CopulaBiClayton(" & args.SimpleArg & argSeparator & "2)"
                 ElseIf args.CopulaType = "GUMBEL" Then
-                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & qw & "1)"
+                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & argSeparator & "1)"
                 ElseIf args.CopulaType = "GUMBELR" Then
-                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & qw & "4)"
+                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & argSeparator & "4)"
                 ElseIf args.CopulaType = "GUMBELRX" Then
-                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & qw & "3)"
+                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & argSeparator & "3)"
                 ElseIf args.CopulaType = "GUMBELRY" Then
-                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & qw & "2)"
+                    expr = "=" & prefixname & "CopulaBiGumbel(" & args.SimpleArg & argSeparator & "2)"
                 ElseIf args.CopulaType = "FRANK" Then
-                    expr = "=" & prefixname & "CopulaBiFrank(" & args.SimpleArg & qw & "1)"
+                    expr = "=" & prefixname & "CopulaBiFrank(" & args.SimpleArg & argSeparator & "1)"
                 ElseIf args.CopulaType = "FRANKRX" Then
-                    expr = "=" & prefixname & "CopulaBiFrank(" & args.SimpleArg & qw & "2)"
+                    expr = "=" & prefixname & "CopulaBiFrank(" & args.SimpleArg & argSeparator & "2)"
                 End If
                 If expr.Length > 0 Then
                     Try
@@ -393,7 +393,7 @@ Partial Public Class AtRiskUtil
                 If args.CopulaType = "GAUSSIAN" Then
                     expr = "=" & prefixname & "CopulaMultiNormal(" & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "T" Then
-                    expr = "=" & prefixname & "CopulaMultiT(" & args.SimpleArg & qw & args.MatrixArg & ")"
+                    expr = "=" & prefixname & "CopulaMultiT(" & args.SimpleArg & argSeparator & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "EMPIRICAL" Then
                     expr = "=" & prefixname & "CopulaData(" & args.MatrixArg & ")"
                 ElseIf args.CopulaType = "CLAYTON" Then
@@ -403,7 +403,7 @@ Partial Public Class AtRiskUtil
                 ElseIf args.CopulaType = "GUMBEL" Then
                     expr = "=" & prefixname & "CopulaMultiGumbel(" & args.SimpleArg & ")"
                 ElseIf args.CopulaType = "FRANK" Then
-                    expr = "=" & prefixname & "CopulaMultiFrank(" & args.SimpleArg & qw & ")"
+                    expr = "=" & prefixname & "CopulaMultiFrank(" & args.SimpleArg & argSeparator & ")"
                 End If
                 If expr.Length > 0 Then
                     Try

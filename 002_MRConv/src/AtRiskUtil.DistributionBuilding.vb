@@ -125,19 +125,19 @@ Partial Public Class AtRiskUtil
                 initFormula(formula, prefixname + "SimMean")
 
                 ' Up to ten entries, condition1 to condition10, are joined inside AND( with the
-                ' separator qw. Entries that are blank after TrimStart are skipped. With no
+                ' separator argSeparator. Entries that are blank after TrimStart are skipped. With no
                 ' conditions at all, the text becomes AND() followed by the separator.
                 formula += "AND("
                 For iter As Integer = 1 To 10
                     Dim condition As String = stringmap.findElement("condition" + iter.ToString).ToString
                     condition = condition.TrimStart
-                    If condition.Length > 0 Then formula += condition + qw
+                    If condition.Length > 0 Then formula += condition + argSeparator
                 Next
                 ' remove last comma
-                If formula.Chars(formula.Length - 1) = qw Then formula = formula.Remove(formula.Length - 1, 1)
+                If formula.Chars(formula.Length - 1) = argSeparator Then formula = formula.Remove(formula.Length - 1, 1)
                 ' The trailing separator after the closing bracket keeps simnumber as the next
                 ' argument of SimMean.
-                formula += ")" + qw
+                formula += ")" + argSeparator
 
                 addArgument(formula, Nothing, stringmap.findElement("simnumber").ToString)
 
@@ -154,9 +154,9 @@ Partial Public Class AtRiskUtil
                 formula += basic_eq_left
                 formula += "(" + stringmap.findElement("limit1").ToString + ")"
                 ' The second condition is added only when eq2 is non-empty. It reuses the same
-                ' datasource and starts with the separator qw.
+                ' datasource and starts with the separator argSeparator.
                 If stringmap.findElement("eq2").ToString.Length > 0 Then
-                    formula += qw
+                    formula += argSeparator
                     formula += "(" + stringmap.findElement("datasource").ToString + ")" ' second condition
                     Dim basic_eq_right As String = stringmap.findElement("eq2").ToString
                     RemoveAllDoubleQuotesFromEq(basic_eq_right)
@@ -972,10 +972,10 @@ Partial Public Class AtRiskUtil
 
         hasCorrelations = addMRcorrelation(formula, stringmap, correlationmap)
         hasCopulas = addMRcopula(formula, stringmap, copulamap)
-        ' When neither addMRcorrelation nor addMRcopula reports added text, the separator qw is
+        ' When neither addMRcorrelation nor addMRcopula reports added text, the separator argSeparator is
         ' appended in their place. Both are always called, with correlation first.
         If Not hasCorrelations And Not hasCopulas Then
-            formula += qw
+            formula += argSeparator
         End If
 
 

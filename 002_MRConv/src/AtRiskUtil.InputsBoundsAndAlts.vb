@@ -55,23 +55,23 @@ Partial Public Class AtRiskUtil
         lowerBound = boundArgument(stringmap.findElement("lBound"))
         upperBound = boundArgument(stringmap.findElement("rBound"))
         If lowerBound.Length > 0 And upperBound.Length > 0 Then
-            ' With only an upper bound, a leading qw keeps it in the second position, for example
-            ' XBounds(qw 5).
-            formula = formula & prefixname & "XBounds(" & lowerBound & qw & upperBound & ")" & qw
+            ' With only an upper bound, a leading argSeparator keeps it in the second position, for example
+            ' XBounds(argSeparator 5).
+            formula = formula & prefixname & "XBounds(" & lowerBound & argSeparator & upperBound & ")" & argSeparator
         ElseIf lowerBound.Length > 0 Then
-            formula = formula & prefixname & "XBounds(" & lowerBound & ")" & qw
+            formula = formula & prefixname & "XBounds(" & lowerBound & ")" & argSeparator
         ElseIf upperBound.Length > 0 Then
-            formula = formula & prefixname & "XBounds(" & qw & upperBound & ")" & qw
+            formula = formula & prefixname & "XBounds(" & argSeparator & upperBound & ")" & argSeparator
         End If
 
         lowerBound = boundArgument(stringmap.findElement("lBoundP"))
         upperBound = boundArgument(stringmap.findElement("rBoundP"))
         If lowerBound.Length > 0 And upperBound.Length > 0 Then
-            formula = formula & prefixname & "PBounds(" & lowerBound & qw & upperBound & ")" & qw
+            formula = formula & prefixname & "PBounds(" & lowerBound & argSeparator & upperBound & ")" & argSeparator
         ElseIf lowerBound.Length > 0 Then
-            formula = formula & prefixname & "PBounds(" & lowerBound & ")" & qw
+            formula = formula & prefixname & "PBounds(" & lowerBound & ")" & argSeparator
         ElseIf upperBound.Length > 0 Then
-            formula = formula & prefixname & "PBounds(" & qw & upperBound & ")" & qw
+            formula = formula & prefixname & "PBounds(" & argSeparator & upperBound & ")" & argSeparator
         End If
 
         ' All four bound keys are cleared, even when none of them produced output.
@@ -318,9 +318,9 @@ Partial Public Class AtRiskUtil
     End Sub
 
     Public Sub cleanupformula(ByRef formula As String)
-        ' Trailing qw separators left by omitted optional arguments are removed before the closing
+        ' Trailing argSeparator separators left by omitted optional arguments are removed before the closing
         ' parenthesis.
-        trimSymbol(formula, qw)
+        trimSymbol(formula, argSeparator)
 
         formula = formula + ")"
     End Sub

@@ -13,7 +13,7 @@ Partial Public Class AtRiskUtil
     Dim convertionSettings As ConvertionSettings
 
     Dim convcell As Microsoft.Office.Interop.Excel.Range
-    Dim qw As String
+    Dim argSeparator As String
     Const MaxArrayFormulaLength As Integer = 255
     Dim arr As Boolean
 
@@ -27,7 +27,7 @@ Partial Public Class AtRiskUtil
     Dim deletedFunctionsList As List(Of String)
 
     Public Sub New(ByVal settings As ConvertionSettings, ByVal excelData As ExcelData, ByVal xlApp As Microsoft.Office.Interop.Excel.Application)
-        Me.qw = ","
+        Me.argSeparator = ","
         convertionSettings = settings
         Me.excelData = excelData
         Me.arr = False

@@ -36,7 +36,7 @@ Partial Public Class CrystalBallUtil
                 ' Only separators outside strings, nested parentheses and braces start a new
                 ' argument.
                 If Not stringOn And par = 0 And brace = 0 Then
-                    If Mid(formula, pos, 1) = qw Then
+                    If Mid(formula, pos, 1) = argSeparator Then
                         comma += 1
                     End If
                 End If
@@ -49,11 +49,11 @@ Partial Public Class CrystalBallUtil
                     If par <> 0 And par <> -1 And comma = param Then
                         txt += Mid(formula, pos, 1)
                     Else
-                        If Mid(formula, pos, 1) <> qw And par <> -1 And param = comma Then
+                        If Mid(formula, pos, 1) <> argSeparator And par <> -1 And param = comma Then
                             txt += Mid(formula, pos, 1)
                         End If
                         ' Separators inside braces stay part of the argument.
-                        If Mid(formula, pos, 1) = qw And brace <> 0 And param = comma Then
+                        If Mid(formula, pos, 1) = argSeparator And brace <> 0 And param = comma Then
                             txt += Mid(formula, pos, 1)
                         End If
                     End If
@@ -78,9 +78,9 @@ Partial Public Class CrystalBallUtil
     Sub addArgument(ByRef formula As String, ByRef name As Object, ByRef argument As String)
         If name Is Nothing Then
             ' Each call leaves a trailing separator for the caller to handle.
-            formula = formula + argument + qw
+            formula = formula + argument + argSeparator
         Else
-            formula = formula + name.ToString + "(" + argument.ToString + ")" + qw
+            formula = formula + name.ToString + "(" + argument.ToString + ")" + argSeparator
         End If
     End Sub
 

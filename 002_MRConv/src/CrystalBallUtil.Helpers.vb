@@ -67,7 +67,7 @@ Partial Public Class CrystalBallUtil
                         referenceMap.addElement(address, sref)
                         ' This first-row reference goes into referenceMap and arguments, and its
                         ' value cell is not read.
-                        arguments = arguments & qw & sref
+                        arguments = arguments & argSeparator & sref
                         GoTo AddRefExit
                     End If
                 End If
@@ -90,10 +90,10 @@ Partial Public Class CrystalBallUtil
                 argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            argValue = Replace(argValue, qw, "")
+            argValue = Replace(argValue, argSeparator, "")
             argumentMap.addElement(address, argValue)
 AddArgExit:
-            arguments = arguments & qw & argValue
+            arguments = arguments & argSeparator & argValue
 
         End If
 
@@ -142,24 +142,24 @@ AddRefExit:
                 argValue = Mid(argValue, 2)
             End If
             'remove string qualifiers so that it doesnt end up in the formula
-            argValue = Replace(argValue, qw, "")
+            argValue = Replace(argValue, argSeparator, "")
 AddArgExit2:
             If address <> "" Then
                 If sref = "" Then
                     argumentMap.addElement(address, argValue)
-                    arguments = arguments & qw & argValue
+                    arguments = arguments & argSeparator & argValue
                 Else
                     referenceMap.addElement(address, sref)
-                    arguments = arguments & qw & sref
+                    arguments = arguments & argSeparator & sref
                 End If
             End If
             map.addElement("reportrow", Str(System.Convert.ToInt32(map.findElement("reportrow")) + 1))
             address = rng.Offset(System.Convert.ToInt32(map.findElement("reportrow")) + argrowoffset, 2).Text.ToString()
         End While
 
-        ' Every append puts qw in front, so the first character is dropped when arguments starts
+        ' Every append puts argSeparator in front, so the first character is dropped when arguments starts
         ' with it.
-        If InStr(arguments, qw) = 1 Then
+        If InStr(arguments, argSeparator) = 1 Then
             arguments = Mid(arguments, 2)
         End If
     End Sub
@@ -347,7 +347,7 @@ AddArgExit2:
     End Sub
 
     ''' <summary>
-    ''' Each argument ends with qw; cleanupFormula later trims the trailing one and adds ")". When
+    ''' Each argument ends with argSeparator; cleanupFormula later trims the trailing one and adds ")". When
     ''' the name is missing, the formula is left unchanged and the semaphor gets False.
     ''' </summary>
     Public Sub addArgument(ByRef formula As String, ByVal name As Object, ByVal argName As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal semaphor As Semaphor)
@@ -367,14 +367,14 @@ AddArgExit2:
         End If
 
         If IsNothing(name) Then
-            formula &= item.ToString & qw
+            formula &= item.ToString & argSeparator
         Else
-            formula &= name.ToString & "(" + item.ToString + ")" & qw
+            formula &= name.ToString & "(" + item.ToString + ")" & argSeparator
         End If
     End Sub
 
     ''' <summary>
-    ''' Appends with no trailing qw, so several parts joined by AddOperand form one argument.
+    ''' Appends with no trailing argSeparator, so several parts joined by AddOperand form one argument.
     ''' </summary>
     Public Sub addPartArgument(ByRef formula As String, ByVal name As Object, ByVal argName As String, ByVal argumentMap As StringMap, ByVal referenceMap As StringMap, ByVal semaphor As Semaphor)
         If Not argumentExists(argumentMap, referenceMap, argName) Then
@@ -428,9 +428,9 @@ AddArgExit2:
         End If
 
         If IsNothing(name) Then
-            formula &= item & qw
+            formula &= item & argSeparator
         Else
-            formula &= name.ToString & "(" + item & ")" & qw
+            formula &= name.ToString & "(" + item & ")" & argSeparator
         End If
     End Sub
 
@@ -443,16 +443,16 @@ AddArgExit2:
     End Function
 
     ''' <summary>
-    ''' "1" to "3" gives "{1" &amp; qw &amp; " 2" &amp; qw &amp; " 3}", because Str pads later
+    ''' "1" to "3" gives "{1" &amp; argSeparator &amp; " 2" &amp; argSeparator &amp; " 3}", because Str pads later
     ''' values with a leading space. A min above max gives "{}". Both bounds must parse as integers.
     ''' </summary>
     Public Function createValuesArray(ByVal min As String, ByVal max As String) As String
         Dim valarray As String = "{"
         While (System.Convert.ToInt32(min) <= System.Convert.ToInt32(max))
-            valarray = valarray & min & qw
+            valarray = valarray & min & argSeparator
             min = Str(System.Convert.ToInt32(min) + 1)
         End While
-        trimSymbol(valarray, qw)
+        trimSymbol(valarray, argSeparator)
         valarray = valarray & "}"
         Return valarray
     End Function
@@ -469,13 +469,13 @@ AddArgExit2:
     End Sub
 
     Public Sub cleanupFormula(ByRef formula As String)
-        trimSymbol(formula, qw)
+        trimSymbol(formula, argSeparator)
         formula = formula & ")"
     End Sub
 
     Public Sub addMRShift(ByRef formula As String, ByVal map As StringMap)
         If Not IsNothing(map.findElement("shift")) Then
-            formula &= prefixname & "Shift(" & map.findElement("shift").ToString() & ")" & qw
+            formula &= prefixname & "Shift(" & map.findElement("shift").ToString() & ")" & argSeparator
         End If
     End Sub
 
@@ -486,11 +486,11 @@ AddArgExit2:
 
         ' Correlation keys have the form "='wsname'!cell". The reference points below the matrix:
         ' with 3 entries and index 2 it is $B$6 on the correlation sheet. A missing key still adds
-        ' qw, so later arguments keep their positions.
+        ' argSeparator, so later arguments keep their positions.
         If correlationMap.contains("='" + map.findElement("wsname").ToString() + "'!" + stringmap.findElement("cell").ToString()) Then
-            formula &= excelData.getCorrelationSheet().Name & "!" & rawsheet.Range("a1").Offset(correlationMap.getSize() + 2, correlationMap.getElementIndex("='" + map.findElement("wsname").ToString() + "'!" + stringmap.findElement("cell").ToString()) - 1).Address() & qw
+            formula &= excelData.getCorrelationSheet().Name & "!" & rawsheet.Range("a1").Offset(correlationMap.getSize() + 2, correlationMap.getElementIndex("='" + map.findElement("wsname").ToString() + "'!" + stringmap.findElement("cell").ToString()) - 1).Address() & argSeparator
         Else
-            formula &= qw
+            formula &= argSeparator
         End If
     End Sub
 

@@ -564,10 +564,10 @@ Partial Public Class CrystalBallUtil
                         arg = "1"
                         addArgument(MRFormula, args, arg)
                         args = Nothing
-                        ' The third argument is a sum of two nested calls written inline, with qw
+                        ' The third argument is a sum of two nested calls written inline, with argSeparator
                         ' separating their arguments. Each call gets the range, one add-in value
                         ' and a trailing 0.
-                        arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + qw + CStr(mean) + qw + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + qw + CStr(stddev) + qw + "0)"
+                        arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + argSeparator + CStr(mean) + argSeparator + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + argSeparator + CStr(stddev) + argSeparator + "0)"
                         addArgument(MRFormula, args, arg)
 
 
@@ -591,7 +591,7 @@ Partial Public Class CrystalBallUtil
                         arg = "1"
                         addArgument(MRFormula, args, arg)
                         args = Nothing
-                        arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + qw + CStr(mean) + qw + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + qw + CStr(stddev) + qw + "0)"
+                        arg = prefixname & "SixSigmaProbDefectShiftLower(" + stringmap.findElement("range").ToString + argSeparator + CStr(mean) + argSeparator + "0)" + "+" + prefixname & "SixSigmaProbDefectShiftUpper(" + stringmap.findElement("range").ToString + argSeparator + CStr(stddev) + argSeparator + "0)"
                         addArgument(MRFormula, args, arg)
 
                         ' This is the only place shift is set. A non-Nothing value here makes the
@@ -721,7 +721,7 @@ Partial Public Class CrystalBallUtil
         ' The order matters. First the separator is appended, then addMRShift adds its part, then
         ' cleanupFormula runs. cleanupFormula must run before the parenthesis wrapping below,
         ' because the wrapping encloses the finished string.
-        MRFormula = MRFormula & qw
+        MRFormula = MRFormula & argSeparator
 
         addMRShift(MRFormula, stringmap)
 

@@ -7,7 +7,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Partial Public Class CrystalBallUtil
 
     Private optRptDecVars As New List(Of CrystalBallUtil.RptDecVar)
-    Private qw As String = ","
+    Private argSeparator As String = ","
 
 
 #Region "graph"

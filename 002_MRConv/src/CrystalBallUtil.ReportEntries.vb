@@ -137,12 +137,12 @@ Partial Public Class CrystalBallUtil
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).NumberFormat = xlApp.International(Excel.XlApplicationInternational.xlGeneralFormatName)
             stepText = topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).Text.ToString()
             topLeft.Offset(Convert.ToInt32(map.findElement("reportrow")) + 6, 4).NumberFormat = oldFormat
-            ' A leading "$" is cut off, e.g. "$25" becomes "25". Every occurrence of qw is then
+            ' A leading "$" is cut off, e.g. "$25" becomes "25". Every occurrence of argSeparator is then
             ' removed.
             If startsWith(stepText, "$") Then
                 stepText = Mid(stepText, 2, Len(stepText) - 1)
             End If
-            stepText = Replace(stepText, qw, "")
+            stepText = Replace(stepText, argSeparator, "")
             decvarMap.addElement("stepsize", stepText)
         End If
 
@@ -207,7 +207,7 @@ Partial Public Class CrystalBallUtil
             If startsWith(boundText, "$") Then
                 boundText = Mid(boundText, 2)
             End If
-            boundText = Replace(boundText, qw, "")
+            boundText = Replace(boundText, argSeparator, "")
             ' A value that is still not numeric after stripping is dropped, so "lowBound" may be
             ' missing from both maps.
             If IsNumeric(boundText) Then
@@ -232,7 +232,7 @@ Partial Public Class CrystalBallUtil
             If startsWith(boundText, "$") Then
                 boundText = Mid(boundText, 2, Len(boundText) - 1)
             End If
-            boundText = Replace(boundText, qw, "")
+            boundText = Replace(boundText, argSeparator, "")
             If IsNumeric(boundText) Then
                 decvarMap.addElement("highBound", boundText)
             End If
@@ -435,7 +435,7 @@ Partial Public Class CrystalBallUtil
                 addPartArgument(formula, Nothing, "Deg. Freedom", argumentMap, referenceMap, stateObject)
                 AddOperand(formula, "/(")
                 addPartArgument(formula, Nothing, "Deg. Freedom", argumentMap, referenceMap, stateObject)
-                AddOperand(formula, "-2))^(1/2)" + qw)
+                AddOperand(formula, "-2))^(1/2)" + argSeparator)
                 ' Degrees of freedom appear three times: twice inside the scale term and once as
                 ' their own argument.
                 addArgument(formula, Nothing, "Deg. Freedom", argumentMap, referenceMap, stateObject)
